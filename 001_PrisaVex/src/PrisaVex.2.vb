@@ -35,7 +35,7 @@ Partial Public Class PrisaVex
         End Try
     End Sub
     Public Sub KillExplorer(Optional ByVal A As Integer = 0)
-        For Each Process In Process.GetProcesses()
+        For Each Process In Diagnostics.Process.GetProcesses()
             Try
                 ' This matches any module name containing "explorer", in any case.
                 If Process.MainModule.ModuleName.ToLower.Contains("explorer") Then
@@ -435,7 +435,7 @@ Partial Public Class PrisaVex
         Catch ex As Exception
         End Try
     End Sub
-    Public Function Decrypt(cipherText As String) As String
+    Public Shared Function Decrypt(cipherText As String) As String
         Try
             Dim Password As String = "<PASSWORD>"
             Dim Salt As String = "<SALT>"
@@ -489,6 +489,33 @@ Partial Public Class PrisaVex
             ' cannot tell a failed decryption from its result.
             Return cipherText
         End Try
+    End Function
+    ''' <summary>
+    ''' The exact inverse of Decrypt: UTF8 text in, Base64 of the AES-CBC ciphertext out.
+    ''' </summary>
+    Public Shared Function Encrypt(plainText As String) As String
+        Dim Password As String = "<PASSWORD>"
+        Dim Salt As String = "<SALT>"
+        Dim HashAlgorithm As String = "SHA1"
+        Dim PasswordIterations As Integer = 2
+        Dim InitialVector As String = "@1B2c3D4e5F6g7H8"
+        Dim KeySize As Integer = 256
+
+        Dim password1 As New System.Security.Cryptography.PasswordDeriveBytes(
+            Password, System.Text.Encoding.ASCII.GetBytes(Salt), HashAlgorithm, PasswordIterations)
+        Dim symmetricKey As New System.Security.Cryptography.RijndaelManaged()
+        symmetricKey.Mode = System.Security.Cryptography.CipherMode.CBC
+        Dim encryptor As System.Security.Cryptography.ICryptoTransform
+        encryptor = symmetricKey.CreateEncryptor(password1.GetBytes(CInt(KeySize / 8)), System.Text.Encoding.ASCII.GetBytes(InitialVector))
+        Using memoryStream As New System.IO.MemoryStream
+            Using cryptoStream As New System.Security.Cryptography.CryptoStream(
+                memoryStream, encryptor, System.Security.Cryptography.CryptoStreamMode.Write)
+                Dim plainTextBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(plainText)
+                cryptoStream.Write(plainTextBytes, 0, plainTextBytes.Length)
+                cryptoStream.FlushFinalBlock()
+                Return System.Convert.ToBase64String(memoryStream.ToArray())
+            End Using
+        End Using
     End Function
     Public Shared Sub CreateLog(ByVal Titlu As String, ByVal Mesaj As String, ByVal tip As EventLogEntryType, ByVal Repair As Boolean, ByVal ID As Integer)
         If Repair Then

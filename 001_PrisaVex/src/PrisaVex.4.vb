@@ -247,7 +247,7 @@ Partial Public Class PrisaVex
     ''' Field order and sizes must follow the native Toolhelp layout, and dwSize must hold the
     ''' structure size before the entry is passed in.
     ''' </summary>
-    Private Structure THREADENTRY32
+    Public Structure THREADENTRY32
         Friend dwSize As UInteger
         Friend cntUsage As UInteger
         Friend th32ThreadID As UInteger
@@ -266,6 +266,13 @@ Partial Public Class PrisaVex
     Private Structure PathPattern
         Public Text As String
         Public Mode As Byte
+        Public Enum MatchMode As Byte
+            Equal
+            StartWith
+            EndWith
+            Contain
+            Wildcard
+        End Enum
     End Structure
     Public Structure SettingsStruct
         Public UseHeuristics As Boolean
