@@ -1,4 +1,4 @@
-Namespace Heuristics
+Namespace Global.Heuristics
     ''' <summary>
     ''' Process facts that AsyncQ reads through Windows calls. Where a call is missing (Mono) it
     ''' throws, and the caller's Catch takes its fallback.

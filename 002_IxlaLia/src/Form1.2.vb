@@ -12,14 +12,6 @@ Partial Public Class Form1
 
     Private WithEvents Timer1 As Timer
 
-#Region "OS functions"
-
-    ''' <summary>
-    ''' Auto picks the Unicode or ANSI entry point. Both sizes set to -1 asks Windows to trim the
-    ''' working set.
-    ''' </summary>
-    Private Declare Auto Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal procHandle As IntPtr, ByVal min As Int32, ByVal max As Int32) As Boolean
-#End Region
     Private Sub PictureBox3_MouseLeave(sender As Object, e As EventArgs) Handles PictureBox3.MouseLeave
         Dim myBoldTimesRomanFont As Font
         myBoldTimesRomanFont = New Font(Label5.Font.Name, Label5.Font.Size, FontStyle.Regular)

@@ -1,0 +1,72 @@
+{
+ "version": "2026.12.01",
+ "Standard": [
+  "*.locky",
+  "*.wncry",
+  "*.crypted",
+  "*\\how_to_decrypt*",
+  "*\\readme_for_decrypt*",
+  "*_decrypt_instructions.*"
+ ],
+ "Likes": [
+  "*.locky",
+  "*.encrypted",
+  "*.crypt",
+  "*.wncry",
+  "*.cerber"
+ ],
+ "Trusted": [
+  "c:\\windows\\*",
+  "c:\\program files\\*",
+  "c:\\program files (x86)\\*",
+  "\\usr\\*",
+  "/usr/*",
+  "\\bin\\*",
+  "/bin/*",
+  "\\sbin\\*",
+  "/sbin/*",
+  "\\lib\\*",
+  "/lib/*",
+  "\\lib64\\*",
+  "/lib64/*",
+  "\\opt\\*",
+  "/opt/*",
+  "\\etc\\*",
+  "/etc/*",
+  "\\var\\*",
+  "/var/*",
+  "\\snap\\*",
+  "/snap/*",
+  "\\root\\.*",
+  "/root/.*"
+ ],
+ "TrustedPaths": [
+  "c:\\windows\\*",
+  "c:\\program files\\*",
+  "c:\\program files (x86)\\*",
+  "\\usr\\*",
+  "/usr/*",
+  "\\bin\\*",
+  "/bin/*",
+  "\\sbin\\*",
+  "/sbin/*",
+  "\\lib\\*",
+  "/lib/*",
+  "\\lib64\\*",
+  "/lib64/*",
+  "\\opt\\*",
+  "/opt/*",
+  "\\etc\\*",
+  "/etc/*",
+  "\\var\\*",
+  "/var/*",
+  "\\snap\\*",
+  "/snap/*",
+  "\\root\\.*",
+  "/root/.*"
+ ],
+ "Signers": [],
+ "WhiteSigners": [
+  "cn=microsoft corporation*"
+ ]
+}
