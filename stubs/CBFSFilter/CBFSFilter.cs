@@ -72,7 +72,7 @@ namespace CBFS_Filter
             foreach (string root in mRoots.Count > 0 ? mRoots : new List<string> { "/" })
                 if (fanotify_mark(fd, FAN_MARK_ADD | FAN_MARK_FILESYSTEM, FAN_CREATE | FAN_RENAME | FAN_CLOSE_WRITE | FAN_ONDIR, -100, root) < 0)
                     throw new ECBFSFilterError("fanotify_mark failed on " + root + ": " + Marshal.GetLastWin32Error());
-            mRootFd = open("/", 0x200000, 0); // O_PATH: the mount that open_by_handle_at resolves handles on
+            mRootFd = open("/", 0x10000, 0); // O_DIRECTORY: the mount that open_by_handle_at resolves handles on
             mFanFd = fd;
             mReader = new Thread(ReadLoop) { IsBackground = true, Name = "CBFSFilter reader" };
             mReader.Start();
