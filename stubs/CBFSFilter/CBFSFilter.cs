@@ -133,10 +133,8 @@ namespace CBFS_Filter
 
         static string ImageOf(int pid)
         {
-            var sb = new StringBuilder(4096);
-            int n = readlink("/proc/" + pid + "/exe", sb, sb.Capacity);
-            if (n <= 0) return "";
-            string exe = sb.ToString(0, n);
+            string exe = ReadLink("/proc/" + pid + "/exe");
+            if (exe == "") return "";
             // A managed program runs inside the mono binary: its image is the assembly it was started with.
             if (Path.GetFileName(exe).StartsWith("mono"))
                 try
@@ -151,9 +149,15 @@ namespace CBFS_Filter
 
         static string CwdOf(int pid)
         {
-            var sb = new StringBuilder(4096);
-            int n = readlink("/proc/" + pid + "/cwd", sb, sb.Capacity);
-            return n > 0 ? sb.ToString(0, n) : "/";
+            string cwd = ReadLink("/proc/" + pid + "/cwd");
+            return cwd == "" ? "/" : cwd;
+        }
+
+        static string ReadLink(string link)
+        {
+            var buf = new byte[4096];
+            int n = readlink(link, buf, buf.Length);
+            return n > 0 ? Encoding.UTF8.GetString(buf, 0, n) : "";
         }
 
         void Created(string path, bool isDir)
@@ -208,7 +212,8 @@ namespace CBFS_Filter
                         byte type = buf[rec];
                         int recLen = BitConverter.ToUInt16(buf, rec + 2);
                         if (recLen < 4) break;
-                        string p = RecordPath(buf, rec, recLen);
+                        string p = null;
+                        try { p = RecordPath(buf, rec, recLen); } catch { }
                         if (type == INFO_DFID_NAME) path = p;
                         else if (type == INFO_OLD_DFID_NAME) oldPath = p;
                         else if (type == INFO_NEW_DFID_NAME) newPath = p;
@@ -245,10 +250,8 @@ namespace CBFS_Filter
             if (dirFd < 0) return null;
             try
             {
-                var sb = new StringBuilder(4096);
-                int n = readlink("/proc/self/fd/" + dirFd, sb, sb.Capacity);
-                if (n <= 0) return null;
-                string dir = sb.ToString(0, n);
+                string dir = ReadLink("/proc/self/fd/" + dirFd);
+                if (dir == "") return null;
                 return name == "" || name == "." ? dir : (dir.EndsWith("/") ? dir : dir + "/") + name;
             }
             finally { close(dirFd); }
@@ -260,7 +263,7 @@ namespace CBFS_Filter
         [DllImport("libc", SetLastError = true)] static extern int open(string path, int flags, int mode);
         [DllImport("libc", SetLastError = true)] static extern int read(int fd, byte[] buf, int count);
         [DllImport("libc", SetLastError = true)] static extern int close(int fd);
-        [DllImport("libc", SetLastError = true)] static extern int readlink(string path, StringBuilder buf, int size);
+        [DllImport("libc", SetLastError = true)] static extern int readlink(string path, byte[] buf, int size);
     }
 }
 
