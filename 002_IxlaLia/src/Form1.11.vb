@@ -133,3 +133,96 @@ Partial Public Class Form1
         Return If(IO.Directory.Exists(FilePath), SystemIcons.WinLogo, SystemIcons.Application)
     End Function
 End Class
+
+Partial Public Class Form1
+    Public Sub New()
+        mQuarantineBusy = New HashSet(Of String)
+        mQuarantineBusySync = New Object
+        InitializeComponent()
+        HiLiteBrush = New SolidBrush(Color.FromArgb(204, 228, 247))
+        HiLiteBrush2 = New SolidBrush(Color.Black)
+    End Sub
+
+    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Settings = New SettingsStruct With {.UseHeuristics = True, .UseProactive = False}
+        Try
+            Dim json As String = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("Settings", "")
+            If json <> "" Then Settings = New System.Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of SettingsStruct)(json)
+        Catch
+        End Try
+        Settings.ExclusionApps = If(Settings.ExclusionApps, "")
+        Settings.ExclusionPaths = If(Settings.ExclusionPaths, "")
+        Settings.DisabledFilters = If(Settings.DisabledFilters, "")
+        ShowSlider(PictureBox57, Settings.UseHeuristics)
+        ShowSlider(PictureBox27, Settings.UseProactive)
+        databaseVersion()
+        RefreshQuarantine()
+        CountExepts()
+        SwitchPanels(StatusPanelMain)
+        Timer1.Start()
+        Timer2.Start()
+        Timer3.Start()
+    End Sub
+
+    Private Sub ShowStatus(sender As Object, e As EventArgs) Handles Label1.Click, Label2.Click, PictureBox2.Click
+        SwitchPanels(StatusPanelMain)
+    End Sub
+
+    Private Sub ShowSettings(sender As Object, e As EventArgs) Handles Label4.Click, PictureBox32.Click
+        SwitchPanels(GeneralSettingsPanelMain)
+    End Sub
+
+    Private Sub PictureBox3_Click(sender As Object, e As EventArgs) Handles PictureBox3.Click
+        SwitchPanels(ActionsPanelMain)
+    End Sub
+
+    Private Sub PictureBox27_Click(sender As Object, e As EventArgs) Handles PictureBox27.Click
+        SliderClick(PictureBox27)
+    End Sub
+
+    Private Sub NavigationEnter(sender As Object, e As EventArgs) Handles Label2.MouseEnter, PictureBox2.MouseEnter, Label4.MouseEnter, PictureBox32.MouseEnter, Label5.MouseEnter, PictureBox3.MouseEnter
+        Dim Link As Label = NavigationLabel(sender)
+        Link.Font = New Font(Link.Font.Name, Link.Font.Size, FontStyle.Underline)
+    End Sub
+
+    Private Sub NavigationLeave(sender As Object, e As EventArgs) Handles Label2.MouseLeave, PictureBox2.MouseLeave, Label4.MouseLeave, PictureBox32.MouseLeave, Label5.MouseLeave
+        Dim Link As Label = NavigationLabel(sender)
+        Link.Font = New Font(Link.Font.Name, Link.Font.Size, FontStyle.Regular)
+    End Sub
+
+    Private Function NavigationLabel(sender As Object) As Label
+        If sender Is PictureBox2 Then Return Label2
+        If sender Is PictureBox32 Then Return Label4
+        If sender Is PictureBox3 Then Return Label5
+        Return sender
+    End Function
+
+    Private Sub PictureBox6_Click(sender As Object, e As EventArgs) Handles PictureBox6.Click
+        Me.WindowState = FormWindowState.Minimized
+    End Sub
+
+    Private Sub PictureBox7_Click(sender As Object, e As EventArgs) Handles PictureBox7.Click
+        Me.WindowState = FormWindowState.Minimized
+        Me.Visible = False
+    End Sub
+
+    Private Sub PictureBox8_MouseMove(sender As Object, e As MouseEventArgs) Handles PictureBox8.MouseMove
+        If e.Button <> MouseButtons.Left Then Exit Sub
+        Try
+            ReleaseCapture()
+            SendMessage(Me.Handle.ToInt32, WM_NCLBUTTONDOWN, HTCAPTION, 0)
+        Catch
+        End Try
+    End Sub
+
+    Private Sub OpenToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles OpenToolStripMenuItem.Click
+        Me.Visible = True
+        Me.WindowState = FormWindowState.Normal
+        SwitchPanels(StatusPanelMain)
+        Me.Activate()
+    End Sub
+
+    Private Sub ExitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExitToolStripMenuItem.Click
+        Me.Close()
+    End Sub
+End Class
