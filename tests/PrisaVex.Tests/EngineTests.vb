@@ -47,3 +47,30 @@ Public Class EngineTests
         Assert.False(Engine.MakeCondition("c:\downloads\setup.exe.download.error", True))
     End Sub
 End Class
+
+Public Class EngineJobTests
+    Private Shared Function Join(Engine As PrisaVex.PrisaVex, Filter As CBFS_Filter.CBFSFilter, EventName As String, Handler As String) As CBFS_Filter.CBFSFilter
+        Dim Info As Reflection.EventInfo = Filter.GetType().GetEvent(EventName)
+        Info.AddEventHandler(Filter, [Delegate].CreateDelegate(Info.EventHandlerType, Engine, Handler))
+        Return Filter
+    End Function
+
+    <Fact>
+    Public Sub ACreationMatchingAStandardPatternIsDeniedAndTheFileGoes()
+        Dim Engine As New PrisaVex.PrisaVex
+        Engine.LoadSettings()
+        Engine.LoadExceptions()
+        Engine.InitSpeedS(New List(Of String) From {"*.locky"})
+        Engine.InitSpeedL(New List(Of String))
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "engine-create-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(Folder)
+        Dim Filter As New CBFS_Filter.CBFSFilter
+        Filter.AddFilterRule(Folder & "/*")
+        Join(Engine, Filter, "OnCreateFileC", "CBFSFltCreateFileC")
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "photo.jpg.locky"), "x")
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "photo.jpg"), "x")
+        Filter.Dispatch(&H100UI, 0, IO.Path.Combine(Folder, "photo.jpg.locky"))
+        Filter.Dispatch(&H100UI, 0, IO.Path.Combine(Folder, "photo.jpg"))
+        Assert.Equal({"photo.jpg"}, IO.Directory.GetFiles(Folder).Select(Function(F) IO.Path.GetFileName(F)).ToArray())
+    End Sub
+End Class
