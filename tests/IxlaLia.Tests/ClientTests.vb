@@ -23,3 +23,56 @@ Public Class ClientTests
         End Using
     End Sub
 End Class
+
+Public Class ServiceControlTests
+    Private Shared ReadOnly Record As String = IO.Path.Combine(IO.Path.GetTempPath(), "scm", "PrisaVex.svc")
+    Private Shared ReadOnly Control As String = IO.Path.Combine(IO.Path.GetTempPath(), "scm", "PrisaVex.ctl")
+
+    ' Runs Check with the service control record of a host whose pid is HostPid, then puts the record back.
+    Private Shared Sub WithHost(HostPid As Integer, Check As Action(Of Global.IxlaLia.Form1))
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Record))
+        Dim Saved As String = If(IO.File.Exists(Record), IO.File.ReadAllText(Record), Nothing)
+        Try
+            IO.File.WriteAllLines(Record, {HostPid.ToString(), "/nowhere/PrisaVex.exe", "/nowhere/scm.exe"})
+            IO.File.Delete(Control)
+            Using Window As New Global.IxlaLia.Form1
+                Check(Window)
+            End Using
+        Finally
+            IO.File.Delete(Control)
+            If Saved Is Nothing Then IO.File.Delete(Record) Else IO.File.WriteAllText(Record, Saved)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StatusCheckShowsARunningEngine()
+        WithHost(Process.GetCurrentProcess().Id, Sub(Window)
+                                                     Window.StatusCheck()
+                                                     Assert.Equal("Running", Window.Label56.Text)
+                                                     Assert.Equal("You are protected", Window.Label55.Text)
+                                                     Assert.Equal("Stop", Window.PictureBox66.Tag)
+                                                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub StatusCheckShowsAStoppedEngine()
+        Dim Gone As Process = Process.Start(New ProcessStartInfo("true") With {.UseShellExecute = False})
+        Gone.WaitForExit()
+        WithHost(Gone.Id, Sub(Window)
+                              Window.StatusCheck()
+                              Assert.Equal("Stopped", Window.Label56.Text)
+                              Assert.Equal("You are at risk", Window.Label55.Text)
+                              Assert.Equal("Start", Window.PictureBox66.Tag)
+                          End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CallServiceSavesTheSettingsAndSendsCommand201()
+        WithHost(Process.GetCurrentProcess().Id, Sub(Window)
+                                                     Window.Settings.ExclusionPaths = "/srv/data;"
+                                                     Window.CallService()
+                                                     Assert.Equal({"201"}, IO.File.ReadAllLines(Control))
+                                                     Assert.Contains("""ExclusionPaths"":""/srv/data;""", CStr(Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\IxlaLia").GetValue("Settings")))
+                                                 End Sub)
+    End Sub
+End Class
