@@ -6,6 +6,7 @@ Partial Public Class PrisaVex
     Dim mReprotectTimer As System.Timers.Timer
 
     Public Sub New()
+        Microsoft.Win32.RegistrySync.Start()
         InitializeComponent()
         mRansomNoteQueue = New System.Collections.Concurrent.ConcurrentQueue(Of RansomNoteItem)
         mRansomNoteSeen = New System.Collections.Concurrent.ConcurrentDictionary(Of String, Byte)

@@ -7,6 +7,7 @@ Namespace My
         ''' A second start asks the running window to come forward (StatusCheck reads MSG) and leaves.
         ''' </summary>
         Private Sub MyApplication_Startup(sender As Object, e As ApplicationServices.StartupEventArgs) Handles Me.Startup
+            Microsoft.Win32.RegistrySync.Start()
             mInstanceLock = New IO.FileStream(IO.Path.Combine(IO.Path.GetTempPath(), "IxlaLia.lock"), IO.FileMode.OpenOrCreate, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
             Try
                 mInstanceLock.Lock(0, 1)
