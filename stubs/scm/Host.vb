@@ -30,9 +30,8 @@ Public Class Host
         Do
             Threading.Thread.Sleep(200)
             If Not File.Exists(control) Then Continue Do
-            Dim requests As String() = File.ReadAllLines(control)
-            File.Delete(control)
-            For Each request As String In requests
+            ' A stop request stays in the file while OnStop runs, so the service shows as stop pending.
+            For Each request As String In File.ReadAllLines(control)
                 If request = "stop" Then
                     Invoke(service, "OnStop", New Object() {})
                     Console.WriteLine(name & " stopped")
@@ -41,6 +40,7 @@ Public Class Host
                     Invoke(service, "OnCustomCommand", New Object() {CInt(request)})
                 End If
             Next
+            File.Delete(control)
         Loop
     End Sub
 
