@@ -422,23 +422,20 @@ Partial Class Form1
         '
         'PictureBox6
         '
-        Me.PictureBox6.Location = New Point(660, 8)
+        Me.PictureBox6.Location = New Point(840, 8)
         Me.PictureBox6.Size = New Size(24, 24)
-        Me.PictureBox6.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         Me.PictureBox6.BackColor = Color.SlateGray
         '
         'PictureBox7
         '
-        Me.PictureBox7.Location = New Point(690, 8)
+        Me.PictureBox7.Location = New Point(870, 8)
         Me.PictureBox7.Size = New Size(24, 24)
-        Me.PictureBox7.Anchor = AnchorStyles.Top Or AnchorStyles.Right
         Me.PictureBox7.BackColor = Color.IndianRed
         '
         'PictureBox8
         '
         Me.PictureBox8.Location = New Point(100, 0)
-        Me.PictureBox8.Size = New Size(550, 40)
-        Me.PictureBox8.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
+        Me.PictureBox8.Size = New Size(720, 40)
         '
         'StatusPanelMain
         '

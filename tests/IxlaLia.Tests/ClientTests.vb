@@ -68,11 +68,17 @@ Public Class ServiceControlTests
 
     <Fact>
     Public Sub CallServiceSavesTheSettingsAndSendsCommand201()
-        WithHost(Process.GetCurrentProcess().Id, Sub(Window)
-                                                     Window.Settings.ExclusionPaths = "/srv/data;"
-                                                     Window.CallService()
-                                                     Assert.Equal({"201"}, IO.File.ReadAllLines(Control))
-                                                     Assert.Contains("""ExclusionPaths"":""/srv/data;""", CStr(Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\IxlaLia").GetValue("Settings")))
-                                                 End Sub)
+        Dim Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
+        Dim Saved As Object = Key.GetValue("Settings")
+        Try
+            WithHost(Process.GetCurrentProcess().Id, Sub(Window)
+                                                         Window.Settings.ExclusionPaths = "/srv/data;"
+                                                         Window.CallService()
+                                                         Assert.Equal({"201"}, IO.File.ReadAllLines(Control))
+                                                         Assert.Contains("""ExclusionPaths"":""/srv/data;""", CStr(Key.GetValue("Settings")))
+                                                     End Sub)
+        Finally
+            If Saved Is Nothing Then Key.DeleteValue("Settings", False) Else Key.SetValue("Settings", Saved)
+        End Try
     End Sub
 End Class
