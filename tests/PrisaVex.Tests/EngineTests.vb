@@ -74,3 +74,95 @@ Public Class EngineJobTests
         Assert.Equal({"photo.jpg"}, IO.Directory.GetFiles(Folder).Select(Function(F) IO.Path.GetFileName(F)).ToArray())
     End Sub
 End Class
+
+Public Class EngineRuleTests
+    Private Shared Function NewEngine(Optional Exclusions As String = "") As PrisaVex.PrisaVex
+        Dim Engine As New PrisaVex.PrisaVex
+        Engine.Settings = New PrisaVex.PrisaVex.SettingsStruct With {.UseHeuristics = True, .ExclusionApps = "c:\tools\backup.exe;", .ExclusionPaths = Exclusions, .DisabledFilters = ""}
+        Engine.LoadExceptions()
+        Engine.InitSpeedS(New List(Of String) From {"*.wncry"})
+        Engine.InitSpeedL(New List(Of String) From {"*.locky"})
+        Return Engine
+    End Function
+
+    <Fact>
+    Public Sub InstallDriversForSetupInstallsTheDriverTheFilterReads()
+        Assert.Equal(0, PrisaVex.PrisaVex.InstallDriversForSetup())
+        Assert.Equal(CInt(PrisaVex.PrisaVex.DriverStatus.Running), CBFS_Filter.CBFSFilter.GetDriverStatus("{713CC6CE-B3E2-4fd9-838D-E28F558F6867}"))
+    End Sub
+
+    <Fact>
+    Public Sub CheckExceptionsTrustsSignersTrustedPatternsAndWhiteLists()
+        Dim Engine As PrisaVex.PrisaVex = NewEngine("D:\Work\;")
+        Engine.Trusts = New List(Of String) From {"c:\windows\*"}
+        Engine.TrustsPaths = New List(Of String) From {"*\appdata\local\temp\*"}
+        Engine.WhiteSignedCache.TryAdd("c:\signed\tool.exe", True)
+        Assert.True(Engine.CheckExceptions(1, "c:\signed\tool.exe", "e:\x.locky"))
+        Assert.True(Engine.CheckExceptions(1, "C:\Windows\System32\cmd.exe", "e:\x.locky"))
+        Assert.True(Engine.CheckExceptions(1, "C:\TOOLS\BACKUP.EXE", "e:\x.locky"))
+        Assert.True(Engine.CheckExceptions(1, "e:\evil.exe", "d:\work\sub\x.locky"))
+        Assert.True(Engine.CheckExceptions(1, "e:\evil.exe", "C:\Users\a\AppData\Local\Temp\x.locky"))
+        Assert.False(Engine.CheckExceptions(1, "e:\evil.exe", "d:\workers\x.locky"))
+        Assert.False(Engine.CheckExceptions(1, "c:\tools\backup.exe.bak", Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub OmcNeverFlagsLogTempBackupOrPlusNames()
+        Dim Engine As PrisaVex.PrisaVex = NewEngine()
+        Assert.True(Engine.OMC("c:\docs\a.doc.wncry"))
+        Assert.True(Engine.OMC("c:\docs\a.doc.locky"))
+        For Each Name As String In {"c:\logs\a.wncry", "c:\temp\a.wncry", "c:\backup\a.wncry", "c:\a.wncry.log", "c:\a.wncry.tmp", "c:\a.wncry.bak", "c:\a+++.wncry", "c:\$recycle.bin\a.wncry"}
+            Assert.False(Engine.OMC(Name), Name)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub OmrFlagsLikePatternsAndCountsRenamesInOneFolder()
+        Dim Engine As PrisaVex.PrisaVex = NewEngine()
+        Assert.True(Engine.OMR("c:\docs\a.doc.locky", "c:\docs\a.doc"))
+        Assert.False(Engine.OMR("c:\temp\x\a0.enc", "c:\temp\x\a0.doc"))
+        Assert.Equal(0, Engine.Renames)
+        For i As Integer = 1 To 6
+            Assert.False(Engine.OMR("c:\temp\x\a" & i & ".enc", "c:\temp\x\a" & i & ".doc"))
+        Next
+        Assert.Equal(6, Engine.Renames)
+        Assert.Contains("from ""c:\temp\x\a6.doc"" to ""c:\temp\x\a6.enc""", Engine.RenamesLog)
+        ' A move to another folder, a name without extension and a rename without markers reset the count.
+        Assert.False(Engine.OMR("c:\temp\y\a7.enc", "c:\temp\x\a7.doc"))
+        Assert.Equal(0, Engine.Renames)
+        Engine.Renames = 3
+        Assert.False(Engine.OMR("c:\docs\a8.enc", "c:\docs\a8.doc"))
+        Assert.Equal(0, Engine.Renames)
+        Engine.Settings = New PrisaVex.PrisaVex.SettingsStruct With {.UseHeuristics = False}
+        Engine.Renames = 3
+        Assert.False(Engine.OMR("c:\temp\x\a9.enc", "c:\temp\x\a9.doc"))
+        Assert.Equal(3, Engine.Renames)
+    End Sub
+End Class
+
+Public Class EngineFilterTests
+    <Fact>
+    Public Sub ARenameToALikePatternIsUndoneAndATrapFolderCreationDenied()
+        Dim Engine As New PrisaVex.PrisaVex
+        Engine.Settings = New PrisaVex.PrisaVex.SettingsStruct With {.UseHeuristics = True, .ExclusionApps = "", .ExclusionPaths = "", .DisabledFilters = ""}
+        Engine.LoadExceptions()
+        Engine.InitSpeedS(New List(Of String))
+        Engine.InitSpeedL(New List(Of String) From {"*.locky"})
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "engine-rename-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(Folder, "___IxlaLia_Trap_Folder"))
+        Dim Filter As New CBFS_Filter.CBFSFilter
+        Filter.AddFilterRule(Folder & "/*")
+        Dim Rename As Reflection.EventInfo = Filter.GetType().GetEvent("OnRenameOrMoveFileC")
+        Rename.AddEventHandler(Filter, [Delegate].CreateDelegate(Rename.EventHandlerType, Engine, "CBFSFltRenameOrMoveFileC"))
+        Dim Create As Reflection.EventInfo = Filter.GetType().GetEvent("OnCreateFileC")
+        Create.AddEventHandler(Filter, [Delegate].CreateDelegate(Create.EventHandlerType, Engine, "CBFSFltCreateFileC"))
+        IO.File.WriteAllText(IO.Path.Combine(Folder, "a.doc.locky"), "x")
+        Filter.Dispatch(&H10000000UI, 0, IO.Path.Combine(Folder, "a.doc"), IO.Path.Combine(Folder, "a.doc.locky"))
+        Assert.True(IO.File.Exists(IO.Path.Combine(Folder, "a.doc")))
+        Assert.False(IO.File.Exists(IO.Path.Combine(Folder, "a.doc.locky")))
+        Dim Bait As String = IO.Path.Combine(Folder, "___IxlaLia_Trap_Folder", "note.txt")
+        IO.File.WriteAllText(Bait, "x")
+        Filter.Dispatch(&H100UI, 0, Bait)
+        Assert.False(IO.File.Exists(Bait))
+    End Sub
+End Class
