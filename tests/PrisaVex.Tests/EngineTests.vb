@@ -166,3 +166,48 @@ Public Class EngineFilterTests
         Assert.False(IO.File.Exists(Bait))
     End Sub
 End Class
+
+Public Class EngineQuarantineTests
+    Private Shared Function GonePid() As Integer
+        Dim Gone As Process = Process.Start(New ProcessStartInfo("true") With {.UseShellExecute = False})
+        Gone.WaitForExit()
+        Return Gone.Id
+    End Function
+
+    Private Shared Function Message() As String
+        Return Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("MSG", "")
+    End Function
+
+    <Fact>
+    Public Sub QMovesAFileIntoTheVaultOrReportsNothingDone()
+        Dim Engine As New PrisaVex.PrisaVex
+        Dim Sample As String = IO.Path.Combine(IO.Path.GetTempPath(), "q-" & Guid.NewGuid().ToString("N") & ".exe")
+        IO.File.WriteAllText(Sample, "sample")
+        Assert.Equal(1, Engine.Q(Sample, 5))
+        Assert.False(IO.File.Exists(Sample))
+        Using Vault As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault")
+            Dim Record As String = Vault.GetValueNames().Single(Function(N) PrisaVex.PrisaVex.Decrypt(Vault.GetValue(N)).StartsWith(Sample & "|"))
+            Assert.Equal("sample", IO.File.ReadAllText(IO.Path.Combine(PrisaVex.PrisaVex.GetAppDirectory(), "Vault", Record)))
+            Vault.DeleteValue(Record)
+            IO.File.Delete(IO.Path.Combine(PrisaVex.PrisaVex.GetAppDirectory(), "Vault", Record))
+        End Using
+        Assert.Equal(3, Engine.Q(Sample, 5))
+    End Sub
+
+    <Fact>
+    Public Sub AsyncQReportsBlockedAttemptsAndDeletedNotes()
+        Dim Engine As New PrisaVex.PrisaVex
+        Engine.LoadSettings()
+        Engine.LoadExceptions()
+        Dim Missing As String = "/nowhere/" & Guid.NewGuid().ToString("N") & ".exe"
+        Engine.AsyncQ(GonePid(), "c:\d\a.wncry", Missing, 5)
+        Assert.Equal("1Scanning engine detected suspicious file creation ""c:\d\a.wncry"" attempted by process """ & Missing & """." & vbCrLf & "IxlaLia blocked this attempt" & vbCrLf, Message())
+        Engine.AsyncQ(GonePid(), "c:\d\b.locky", Missing, 4, " from ""c:\d\b"" to ""c:\d\b.locky""")
+        Assert.StartsWith("1Scanning engine detected suspicious file rename attempted by process """ & Missing & """ from ""c:\d\b"" to ""c:\d\b.locky"".", Message())
+        Dim Note As String = IO.Path.Combine(IO.Path.GetTempPath(), "note-" & Guid.NewGuid().ToString("N") & ".txt")
+        IO.File.WriteAllText(Note, "send bitcoin")
+        Engine.AsyncQ(GonePid(), Note, Missing, 0)
+        Assert.False(IO.File.Exists(Note))
+        Assert.Contains("Actions taken: " & vbCrLf & vbTab & "- file """ & Note & """ was deleted.", Message())
+    End Sub
+End Class
