@@ -211,3 +211,89 @@ Public Class EngineQuarantineTests
         Assert.Contains("Actions taken: " & vbCrLf & vbTab & "- file """ & Note & """ was deleted.", Message())
     End Sub
 End Class
+
+Public Class EngineHeuristicsTests
+    ' A copy of sleep in a folder of its own: the program the engine kills and quarantines.
+    Private Shared Function StartSuspect(Folder As String) As Process
+        Dim Image As String = IO.Path.Combine(Folder, "suspect")
+        IO.File.Copy("/bin/sleep", Image)
+        Dim Suspect As Process = Process.Start(New ProcessStartInfo(Image, "30") With {.UseShellExecute = False})
+        Threading.Thread.Sleep(200)
+        Return Suspect
+    End Function
+
+    Private Shared Function Join(Engine As PrisaVex.PrisaVex, Filter As CBFS_Filter.CBFSFilter, EventName As String, Handler As String) As CBFS_Filter.CBFSFilter
+        Dim Info As Reflection.EventInfo = Filter.GetType().GetEvent(EventName)
+        Info.AddEventHandler(Filter, [Delegate].CreateDelegate(Info.EventHandlerType, Engine, Handler))
+        Return Filter
+    End Function
+
+    Private Shared Sub WaitFor(Done As Func(Of Boolean))
+        For i As Integer = 1 To 100
+            If Done() Then Exit Sub
+            Threading.Thread.Sleep(100)
+        Next
+    End Sub
+
+    Private Shared Sub ForgetVaultRecords(Image As String)
+        Using Vault As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault")
+            For Each Name As String In Vault.GetValueNames()
+                If PrisaVex.PrisaVex.Decrypt(Vault.GetValue(Name)).StartsWith(Image & "|") Then Vault.DeleteValue(Name)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ARansomNoteAndAMultirenameGetTheWriterKilledAndQuarantined()
+        Dim Engine As New PrisaVex.PrisaVex
+        Engine.LoadSettings()
+        Engine.Settings = New PrisaVex.PrisaVex.SettingsStruct With {.UseHeuristics = True, .ExclusionApps = "", .ExclusionPaths = "", .DisabledFilters = ""}
+        Engine.LoadExceptions()
+        Engine.InitSpeedS(New List(Of String))
+        Engine.InitSpeedL(New List(Of String))
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "temp-heuristics-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(Folder)
+        Dim Filter As New CBFS_Filter.CBFSFilter
+        Filter.AddFilterRule("*.txt")
+        Filter.AddFilterRule(Folder & "/*")
+        Join(Engine, Filter, "OnCloseFileN", "CBFSFltCloseFileN")
+        Join(Engine, Filter, "OnRenameOrMoveFileC", "CBFSFltRenameOrMoveFileC")
+
+        Dim Suspect As Process = StartSuspect(Folder)
+        Dim Note As String = IO.Path.Combine(Folder, "READ_ME.txt")
+        IO.File.WriteAllText(Note, "Your files are encrypted. Pay in Bitcoin.")
+        Filter.Dispatch(&H8UI, Suspect.Id, Note)
+        Engine.TimerSec_Tick(Nothing, EventArgs.Empty)
+        WaitFor(Function() Suspect.HasExited AndAlso Not IO.File.Exists(Note))
+        Assert.True(Suspect.HasExited)
+        Assert.False(IO.File.Exists(Note))
+        WaitFor(Function() CStr(Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("MSG", "")).Contains("- file """ & Note & """ was deleted."))
+        Assert.False(IO.File.Exists(IO.Path.Combine(Folder, "suspect")))
+        ForgetVaultRecords(IO.Path.Combine(Folder, "suspect"))
+
+        Suspect = StartSuspect(Folder)
+        For i As Integer = 0 To 6
+            IO.File.WriteAllText(IO.Path.Combine(Folder, "photo" & i & ".jpg.enc"), "x")
+            Filter.Dispatch(&H10000000UI, Suspect.Id, IO.Path.Combine(Folder, "photo" & i & ".jpg"), IO.Path.Combine(Folder, "photo" & i & ".jpg.enc"))
+        Next
+        Assert.Equal(6, Engine.Renames)
+        Engine.TimerSec_Tick(Nothing, EventArgs.Empty)
+        WaitFor(Function() Suspect.HasExited)
+        Assert.True(Suspect.HasExited)
+        WaitFor(Function() CStr(Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("MSG", "")).Contains("multirename"))
+        Assert.Contains("Heuristic engine detected multirename suspicious activity", CStr(Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("MSG", "")))
+        ForgetVaultRecords(IO.Path.Combine(Folder, "suspect"))
+    End Sub
+
+    <Fact>
+    Public Sub ExecutionRulesAreCreatedFoundAndDeleted()
+        Dim Engine As New PrisaVex.PrisaVex
+        Dim Rule As String = "C:\Users\" & Guid.NewGuid().ToString("N") & "\AppData\*.exe"
+        Assert.True(Engine.CreateSRP(Rule))
+        Assert.False(Engine.CreateSRP(Rule))
+        Assert.NotEqual("", Engine.CheckifExistsSRP(Rule.ToUpper))
+        Assert.True(Engine.DeleteSRP(Rule))
+        Assert.Equal("", Engine.CheckifExistsSRP(Rule))
+        Assert.False(Engine.DeleteSRP(Rule))
+    End Sub
+End Class
