@@ -16,8 +16,6 @@ Partial Public Class Form1
 End Class
 
 Partial Public Class Form1
-    Const UpdateServer As String = "https://www.synotor.ro/"
-
     ''' <summary>
     ''' Shows the given main panel and hides the other ones.
     ''' </summary>
@@ -87,7 +85,7 @@ Partial Public Class Form1
         Dim Message As String
         Try
             Using Client As New Net.WebClient
-                ServerVer = Client.DownloadString(UpdateServer & "version.txt").Trim
+                ServerVer = Client.DownloadString(My.Settings.UpdateServer & "version.txt").Trim
             End Using
             DoUpdater = New Version(ServerVer) > New Version(Application.ProductVersion)
             If DoUpdater Then

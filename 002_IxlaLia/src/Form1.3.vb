@@ -261,7 +261,7 @@ Partial Public Class Form1
     Public Sub ReadDatabase()
         Try
             ReadedDatabase = ""
-            Dim links As String() = {"https://www.synotor.ro/Database.cp"}
+            Dim links As String() = {My.Settings.UpdateServer & "Database.cp"}
 
             For Each U As String In links
                 Try
@@ -302,7 +302,7 @@ Partial Public Class Form1
             Catch ex As Exception
             End Try
             Dim downloadOK As Boolean = False
-            Dim links As String() = {"https://www.synotor.ro/CPSetup.exe"}
+            Dim links As String() = {My.Settings.UpdateServer & "CPSetup.exe"}
 
             For Each U As String In links
                 Try
