@@ -82,3 +82,44 @@ Public Class ServiceControlTests
         End Try
     End Sub
 End Class
+
+Public Class QuarantineListTests
+    <Fact>
+    Public Sub RefreshQuarantineListsTheThreeRecordFormatsOncePerFile()
+        Dim Id As String = Guid.NewGuid().ToString("N")
+        Dim Quarantined As String = "c:\q" & Id & "\a.exe", Locked As String = "c:\q" & Id & "\b.exe", Blocked As String = "c:\q" & Id & "\c.exe"
+        Dim Records As New Dictionary(Of String, String) From {
+            {"{" & Id & "-1}", PrisaVex.PrisaVex.Encrypt(Quarantined & "|" & New Date(2026, 1, 1).Ticks)},
+            {PrisaVex.PrisaVex.Encrypt(Quarantined), PrisaVex.PrisaVex.Encrypt("LOCK|" & New Date(2026, 1, 2).Ticks)},
+            {PrisaVex.PrisaVex.Encrypt(Locked), PrisaVex.PrisaVex.Encrypt("LOCK|" & New Date(2026, 1, 3).Ticks)},
+            {"{" & Id & "-2}", PrisaVex.PrisaVex.Encrypt("SRP|" & New Date(2026, 1, 4).Ticks & "|" & Blocked)}}
+        Dim Vault As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault")
+        Try
+            For Each Record In Records
+                Vault.SetValue(Record.Key, Record.Value)
+            Next
+            Using Window As New Global.IxlaLia.Form1
+                Window.RefreshQuarantine()
+                Dim Rows = Window.DataGridView2.Rows.Cast(Of DataGridViewRow)().Where(Function(R) R.Cells(1).Value.ToString().Contains(Id)).Select(Function(R) R.Cells(1).Value & "|" & R.Cells(2).Value).ToList()
+                Assert.Equal(New List(Of String) From {Blocked & "|Execution blocked", Locked & "|Security locked", Quarantined & "|Quarantined"}, Rows)
+            End Using
+        Finally
+            For Each Record In Records
+                Vault.DeleteValue(Record.Key, False)
+            Next
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WhiteListChecksMatchPathsBothWaysAndApplicationsExactly()
+        Using Window As New Global.IxlaLia.Form1
+            Window.Settings.ExclusionPaths = "D:\Work\;"
+            Window.Settings.ExclusionApps = "c:\tools\backup.exe;"
+            Assert.True(Window.IsInWhitePath("d:\work\sub"))
+            Assert.True(Window.IsInWhitePath("D:\"))
+            Assert.False(Window.IsInWhitePath("e:\work"))
+            Assert.True(Window.IsInWhiteApp("C:\Tools\Backup.exe"))
+            Assert.False(Window.IsInWhiteApp("c:\tools"))
+        End Using
+    End Sub
+End Class
