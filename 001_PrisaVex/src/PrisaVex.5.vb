@@ -50,6 +50,13 @@ Partial Public Class PrisaVex
     End Sub
 
     Sub LoadSettings()
+        Settings = ReadSettings()
+    End Sub
+
+    ''' <summary>
+    ''' The settings the client saves (JSON in HKLM\SOFTWARE\IxlaLia\Settings), defaults when absent.
+    ''' </summary>
+    Public Shared Function ReadSettings() As SettingsStruct
         Dim mSettings As New SettingsStruct With {.UseHeuristics = True, .UseProactive = False}
         Try
             Dim json As String = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("Settings", "")
@@ -59,8 +66,8 @@ Partial Public Class PrisaVex
         mSettings.ExclusionApps = If(mSettings.ExclusionApps, "")
         mSettings.ExclusionPaths = If(mSettings.ExclusionPaths, "")
         mSettings.DisabledFilters = If(mSettings.DisabledFilters, "")
-        Settings = mSettings
-    End Sub
+        Return mSettings
+    End Function
 
     Sub LoadDatabase()
         Try

@@ -142,15 +142,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Settings = New SettingsStruct With {.UseHeuristics = True, .UseProactive = False}
-        Try
-            Dim json As String = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("Settings", "")
-            If json <> "" Then Settings = New System.Web.Script.Serialization.JavaScriptSerializer().Deserialize(Of SettingsStruct)(json)
-        Catch
-        End Try
-        Settings.ExclusionApps = If(Settings.ExclusionApps, "")
-        Settings.ExclusionPaths = If(Settings.ExclusionPaths, "")
-        Settings.DisabledFilters = If(Settings.DisabledFilters, "")
+        Settings = ReadSettings()
         ShowSlider(PictureBox57, Settings.UseHeuristics)
         ShowSlider(PictureBox27, Settings.UseProactive)
         databaseVersion()
