@@ -49,12 +49,6 @@ Public Class EngineTests
 End Class
 
 Public Class EngineJobTests
-    Private Shared Function Join(Engine As PrisaVex.PrisaVex, Filter As CBFS_Filter.CBFSFilter, EventName As String, Handler As String) As CBFS_Filter.CBFSFilter
-        Dim Info As Reflection.EventInfo = Filter.GetType().GetEvent(EventName)
-        Info.AddEventHandler(Filter, [Delegate].CreateDelegate(Info.EventHandlerType, Engine, Handler))
-        Return Filter
-    End Function
-
     <Fact>
     Public Sub ACreationMatchingAStandardPatternIsDeniedAndTheFileGoes()
         Dim Engine As New PrisaVex.PrisaVex
@@ -152,10 +146,8 @@ Public Class EngineFilterTests
         IO.Directory.CreateDirectory(IO.Path.Combine(Folder, "___IxlaLia_Trap_Folder"))
         Dim Filter As New CBFS_Filter.CBFSFilter
         Filter.AddFilterRule(Folder & "/*")
-        Dim Rename As Reflection.EventInfo = Filter.GetType().GetEvent("OnRenameOrMoveFileC")
-        Rename.AddEventHandler(Filter, [Delegate].CreateDelegate(Rename.EventHandlerType, Engine, "CBFSFltRenameOrMoveFileC"))
-        Dim Create As Reflection.EventInfo = Filter.GetType().GetEvent("OnCreateFileC")
-        Create.AddEventHandler(Filter, [Delegate].CreateDelegate(Create.EventHandlerType, Engine, "CBFSFltCreateFileC"))
+        Join(Engine, Filter, "OnRenameOrMoveFileC", "CBFSFltRenameOrMoveFileC")
+        Join(Engine, Filter, "OnCreateFileC", "CBFSFltCreateFileC")
         IO.File.WriteAllText(IO.Path.Combine(Folder, "a.doc.locky"), "x")
         Filter.Dispatch(&H10000000UI, 0, IO.Path.Combine(Folder, "a.doc"), IO.Path.Combine(Folder, "a.doc.locky"))
         Assert.True(IO.File.Exists(IO.Path.Combine(Folder, "a.doc")))
@@ -222,11 +214,6 @@ Public Class EngineHeuristicsTests
         Return Suspect
     End Function
 
-    Private Shared Function Join(Engine As PrisaVex.PrisaVex, Filter As CBFS_Filter.CBFSFilter, EventName As String, Handler As String) As CBFS_Filter.CBFSFilter
-        Dim Info As Reflection.EventInfo = Filter.GetType().GetEvent(EventName)
-        Info.AddEventHandler(Filter, [Delegate].CreateDelegate(Info.EventHandlerType, Engine, Handler))
-        Return Filter
-    End Function
 
     Private Shared Sub WaitFor(Done As Func(Of Boolean))
         For i As Integer = 1 To 100
@@ -297,3 +284,11 @@ Public Class EngineHeuristicsTests
         Assert.False(Engine.DeleteSRP(Rule))
     End Sub
 End Class
+
+Friend Module StandIn
+    ' Joins one of the engine's private filter handlers to an event of the filter stand-in, as StartFilters does.
+    Friend Sub Join(Engine As PrisaVex.PrisaVex, Filter As CBFS_Filter.CBFSFilter, EventName As String, Handler As String)
+        Dim Info As Reflection.EventInfo = Filter.GetType().GetEvent(EventName)
+        Info.AddEventHandler(Filter, [Delegate].CreateDelegate(Info.EventHandlerType, Engine, Handler))
+    End Sub
+End Module
