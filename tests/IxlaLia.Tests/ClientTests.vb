@@ -1,3 +1,5 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class ClientTests
     <Fact>
     Public Sub SwitchPanelsShowsExactlyOneMainPanel()
