@@ -79,8 +79,18 @@ Public Class EngineRuleTests
         Return Engine
     End Function
 
+    Friend Shared Function Logged(Source As String) As Integer
+        Using Log As New EventLog("IxlaLia")
+            Return Log.Entries.Cast(Of EventLogEntry)().Count(Function(E) E.Source = Source)
+        End Using
+    End Function
+
     <Fact>
-    Public Sub InstallDriversForSetupInstallsTheDriverTheFilterReads()
+    Public Sub WithoutTheDriverTheFiltersLogADriverErrorUntilSetupInstallsIt()
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\CBFSFilterStandIn").DeleteValue("Driver", False)
+        Dim Before As Integer = Logged("Driver error")
+        NewEngine().StartFilters()
+        Assert.Equal(Before + 1, Logged("Driver error"))
         Assert.Equal(0, PrisaVex.PrisaVex.InstallDriversForSetup())
         Assert.Equal(CInt(PrisaVex.PrisaVex.DriverStatus.Running), CBFS_Filter.CBFSFilter.GetDriverStatus("{713CC6CE-B3E2-4fd9-838D-E28F558F6867}"))
     End Sub
@@ -131,6 +141,30 @@ Public Class EngineRuleTests
         Engine.Renames = 3
         Assert.False(Engine.OMR("c:\temp\x\a9.enc", "c:\temp\x\a9.doc"))
         Assert.Equal(3, Engine.Renames)
+    End Sub
+End Class
+
+Public Class EngineServiceTests
+    <Fact>
+    Public Sub MissingDefinitionsAreLoggedCommand202ReloadsTheWhiteListsAndAStopIsLogged()
+        Dim Engine As New PrisaVex.PrisaVex
+        Dim Before As Integer = EngineRuleTests.Logged("Files missing")
+        Engine.LoadDatabase()
+        Assert.Equal(Before + 1, EngineRuleTests.Logged("Files missing"))
+        Engine.Settings = New PrisaVex.PrisaVex.SettingsStruct With {.ExclusionApps = "", .ExclusionPaths = "", .DisabledFilters = ""}
+        Engine.LoadExceptions()
+        Engine.Settings.ExclusionApps = "c:\tools\backup.exe;"
+        Assert.False(Engine.CheckExceptions(1, "c:\tools\backup.exe", "e:\x.locky"))
+        Service(Engine, "OnCustomCommand", 202)
+        Assert.True(Engine.CheckExceptions(1, "c:\tools\backup.exe", "e:\x.locky"))
+        Before = EngineRuleTests.Logged("Engine stopped")
+        Service(Engine, "OnStop")
+        Assert.Equal(Before + 1, EngineRuleTests.Logged("Engine stopped"))
+    End Sub
+
+    ' Calls a service entry point as the service control manager does.
+    Private Shared Sub Service(Engine As PrisaVex.PrisaVex, Name As String, ParamArray Args As Object())
+        GetType(PrisaVex.PrisaVex).GetMethod(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Engine, Args)
     End Sub
 End Class
 
