@@ -96,8 +96,9 @@ Partial Public Class PrisaVex
     End Sub
 
     Sub LoadExceptions()
-        ExclusionApps = SplitList(Settings.ExclusionApps)
-        ExclusionPaths = SplitList(Settings.ExclusionPaths)
+        ' Compared with the driver's paths, which use "\" separators.
+        ExclusionApps = SplitList(Settings.ExclusionApps.Replace("/", "\"))
+        ExclusionPaths = SplitList(Settings.ExclusionPaths.Replace("/", "\"))
         Trusts = If(DBMartor.Trusted, New List(Of String))
         TrustsPaths = If(DBMartor.TrustedPaths, New List(Of String))
     End Sub

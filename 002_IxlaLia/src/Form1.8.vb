@@ -443,7 +443,8 @@ Partial Public Class Form1
             ' The selection is cleared and set again around DoEvents so the highlight repaints
             ' before the menu opens.
             Application.DoEvents()
-            DataGridView1.CurrentCell.Selected = True
+            ' The whole row, as the menu reads SelectedRows (Mono selects only the cell otherwise).
+            DataGridView1.Rows(e.RowIndex).Selected = True
             ' The menu is not shown again while it is already open.
             If ContextMenuStrip5.Visible = False Then ContextMenuStrip5.Show()
         End If

@@ -125,3 +125,32 @@ Public Class QuarantineListTests
         End Using
     End Sub
 End Class
+
+Public Class EventLogMenuTests
+    ' The items ContextMenuStrip5 builds when it opens on a log row holding Message.
+    Private Shared Function MenuFor(Window As Global.IxlaLia.Form1, Source As String, Message As String) As String()
+        Window.DataGridView1.Rows.Clear()
+        Window.DataGridView1.Rows.Add(New Object() {Nothing, "Threat detected", "2026-12-16 10:00:00", Source, Message})
+        Window.DataGridView1.CurrentCell = Window.DataGridView1(1, 0)
+        GetType(Global.IxlaLia.Form1).GetMethod("ContextMenuStrip5_Opening", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Window, {Window.ContextMenuStrip5, New ComponentModel.CancelEventArgs()})
+        Return Window.ContextMenuStrip5.Items.Cast(Of ToolStripItem)().Select(Function(I) I.Text).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub ARenameAttemptOffersItsFolderAndProgramAndAMultirenameItsQuarantinedProgram()
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "menu-" & Guid.NewGuid().ToString("N")).Replace("/", "\")
+        IO.Directory.CreateDirectory(Folder)
+        IO.File.WriteAllText(Folder & "\tool.exe", "x")
+        Using Window As New Global.IxlaLia.Form1
+            Window.Show()
+            Window.Settings.ExclusionPaths = ""
+            Window.Settings.ExclusionApps = ""
+            Assert.Equal({"Add to white list path " & Folder, "Add to white list application tool.exe"},
+                         MenuFor(Window, "Suspicious file rename attempt", "Scanning engine detected suspicious file rename attempted by process """ & Folder & "\tool.exe"" from """ & Folder & "\a.doc"" to """ & Folder & "\a.doc.locky""." & vbCrLf & "IxlaLia blocked this attempt" & vbCrLf))
+            Window.Settings.ExclusionApps = Folder & "\tool.exe;"
+            Window.DataGridView2.Rows.Add(New Object() {"2026-12-16", "c:\q\evil.exe", "Quarantined"})
+            Assert.Equal({"Restore evil.exe from quarantine", "Restore evil.exe from quarantine and add it to white list", "Wipe evil.exe", "Remove application tool.exe from white list"},
+                         MenuFor(Window, "Heuristics (multirename)", "Heuristic engine detected multirename suspicious activity done by process ""c:\q\evil.exe""." & vbCrLf & "Those are: " & vbCrLf & vbTab & "from ""c:\q\a.doc"" to ""c:\q\a.enc""" & vbCrLf & "Actions taken: " & vbCrLf & vbTab & "- process """ & Folder & "\tool.exe"" was killed." & vbCrLf))
+        End Using
+    End Sub
+End Class
