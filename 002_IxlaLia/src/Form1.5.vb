@@ -238,6 +238,8 @@ Partial Public Class Form1
         Try
             Me.UseWaitCursor = busy
             DataGridView2.Cursor = If(busy, Cursors.WaitCursor, Cursors.Default)
+            ' A finished restore or wipe shows in the list.
+            If Not busy Then RefreshQuarantine()
         Catch
         End Try
     End Sub
