@@ -239,7 +239,7 @@ Partial Public Class Form1
 
     Public LogRefs As Boolean
 
-    Dim lk As String
+    Dim lk As String = ""
 #End Region
 
     Dim HiLiteBrush As SolidBrush

@@ -154,3 +154,127 @@ Public Class EventLogMenuTests
         End Using
     End Sub
 End Class
+
+Friend Module Dialogs
+    ' Runs Action on Window while a timer closes every message box it opens, as a user pressing OK would.
+    Friend Sub Answering(Window As Global.IxlaLia.Form1, Action As Action)
+        Using Closer As New Timer With {.Interval = 100}
+            AddHandler Closer.Tick, Sub()
+                                        For Each Box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(F) F IsNot Window).ToList()
+                                            Box.Close()
+                                        Next
+                                    End Sub
+            Closer.Start()
+            Action()
+        End Using
+    End Sub
+End Module
+
+Public Class WhiteListTests
+    <Fact>
+    Public Sub WhiteListsTakeNewEntriesOnceRefuseSubfoldersAndRemoveAnEntry()
+        Dim Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
+        Dim Saved As Object = Key.GetValue("Settings")
+        Dim Folder As String = "/tmp/wl-" & Guid.NewGuid().ToString("N")
+        Try
+            Using Window As New Global.IxlaLia.Form1
+                Window.Show()
+                Window.Settings.ExclusionPaths = ""
+                Window.Settings.ExclusionApps = ""
+                Answering(Window, Sub()
+                                      Window.Addw(Folder & "/tool")
+                                      Window.Addw(Folder & "/tool")
+                                      Window.Addp(Folder)
+                                      Window.Addp(Folder & "/sub")
+                                      Window.Addp(Folder.ToUpper())
+                                  End Sub)
+                Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
+                Assert.Equal(Folder & "/tool;", Window.Settings.ExclusionApps)
+                Assert.Contains("""ExclusionApps"":""" & Folder & "/tool;""", CStr(Key.GetValue("Settings")))
+                Window.DELwA(Folder & "/tool")
+                Assert.Equal("", Window.Settings.ExclusionApps)
+                Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
+            End Using
+        Finally
+            If Saved Is Nothing Then Key.DeleteValue("Settings", False) Else Key.SetValue("Settings", Saved)
+        End Try
+    End Sub
+End Class
+
+Public Class QuarantineActionTests
+    Private Shared Function Core(Window As Global.IxlaLia.Form1, Name As String, ParamArray Args As Object()) As Object
+        Return GetType(Global.IxlaLia.Form1).GetMethod(Name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Window, Args)
+    End Function
+
+    <Fact>
+    Public Sub RestoreBringsTheVaultCopyBackAndWipeDeletesFileCopyAndRecords()
+        Dim Source As String = IO.Path.Combine(IO.Path.GetTempPath(), "vault-" & Guid.NewGuid().ToString("N") & ".exe")
+        Dim VaultFolder As String = IO.Path.Combine(Application.StartupPath, "Vault")
+        IO.Directory.CreateDirectory(VaultFolder)
+        Dim Records As Func(Of Microsoft.Win32.RegistryKey) = Function() Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault")
+        Dim Tag As String = "{" & Guid.NewGuid().ToString() & "}"
+        Records().SetValue(Tag, PrisaVex.PrisaVex.Encrypt(Source & "|" & Now.Ticks))
+        Records().SetValue(PrisaVex.PrisaVex.Encrypt(Source), PrisaVex.PrisaVex.Encrypt("LOCK|" & Now.Ticks))
+        Using Window As New Global.IxlaLia.Form1
+            ' Without its vault copy nothing is restored and the record stays.
+            Assert.False(Core(Window, "RestoreQCore", Source, "Quarantined", Tag, False))
+            Assert.NotNull(Records().GetValue(Tag))
+            IO.File.WriteAllText(IO.Path.Combine(VaultFolder, Tag), "sample")
+            Assert.True(Core(Window, "RestoreQCore", Source, "Quarantined", Tag, False))
+            Assert.Equal("sample", IO.File.ReadAllText(Source))
+            Assert.False(IO.File.Exists(IO.Path.Combine(VaultFolder, Tag)))
+            Assert.Equal(0, Records().GetValueNames().Count(Function(N) N = Tag OrElse N = PrisaVex.PrisaVex.Encrypt(Source)))
+
+            Tag = "{" & Guid.NewGuid().ToString() & "}"
+            IO.File.WriteAllText(IO.Path.Combine(VaultFolder, Tag), "sample")
+            Records().SetValue(Tag, PrisaVex.PrisaVex.Encrypt(Source & "|" & Now.Ticks))
+            Core(Window, "WipeQCore", Source, "Quarantined", Tag)
+            Assert.False(IO.File.Exists(Source))
+            Assert.False(IO.File.Exists(IO.Path.Combine(VaultFolder, Tag)))
+            Assert.Null(Records().GetValue(Tag))
+        End Using
+    End Sub
+End Class
+
+Public Class UpdateTests
+    Private Shared Function SourceFolder(<Runtime.CompilerServices.CallerFilePath> Optional File As String = "") As String
+        Return IO.Path.GetDirectoryName(File)
+    End Function
+
+    <Fact>
+    Public Sub CheckingForUpdatesReplacesOlderDefinitionsFromTheServer()
+        Dim Served As String = IO.Path.GetFullPath(IO.Path.Combine(SourceFolder(), "../../stubs/update-server"))
+        Dim Free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Free.Start()
+        Dim Port As Integer = CType(Free.LocalEndpoint, Net.IPEndPoint).Port
+        Free.Stop()
+        Dim Server As Process = Process.Start(New ProcessStartInfo("python3", "-m http.server " & Port & " --bind 127.0.0.1 --directory " & Served) With {.UseShellExecute = False})
+        Dim CurrentFolder As String = Environment.CurrentDirectory
+        Dim Local As String = IO.Path.Combine(IO.Path.GetTempPath(), "update-" & Guid.NewGuid().ToString("N"), "Database.cp")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Local))
+        IO.File.WriteAllText(Local, "{""version"":""2026.01.01""}")
+        Try
+            Environment.CurrentDirectory = IO.Path.GetDirectoryName(Local)
+            Global.IxlaLia.My.MySettings.Default("UpdateServer") = "http://127.0.0.1:" & Port & "/"
+            Using Probe As New Net.Sockets.TcpClient
+                For i As Integer = 1 To 50
+                    Try
+                        Probe.Connect(Net.IPAddress.Loopback, Port)
+                        Exit For
+                    Catch
+                        Threading.Thread.Sleep(100)
+                    End Try
+                Next
+            End Using
+            Using Window As New Global.IxlaLia.Form1
+                Window.Show()
+                Answering(Window, Sub() Window.UpdaterClick())
+                Assert.Equal(IO.File.ReadAllText(IO.Path.Combine(Served, "Database.cp")).Trim(), IO.File.ReadAllText(Local).Trim())
+                Assert.Equal("Update now", Window.Label44.Text)
+            End Using
+        Finally
+            Environment.CurrentDirectory = CurrentFolder
+            Server.Kill()
+        End Try
+    End Sub
+End Class
