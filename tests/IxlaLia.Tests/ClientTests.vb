@@ -80,7 +80,10 @@ Public Class ServiceControlTests
                                                          Assert.Contains("""ExclusionPaths"":""/srv/data;""", CStr(Key.GetValue("Settings")))
                                                      End Sub)
         Finally
-            If Saved Is Nothing Then Key.DeleteValue("Settings", False) Else Key.SetValue("Settings", Saved)
+            ' A fresh handle, closed at once: Mono drops changes made through a key that another handle closed since.
+            Using Fresh As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
+                If Saved Is Nothing Then Fresh.DeleteValue("Settings", False) Else Fresh.SetValue("Settings", Saved)
+            End Using
         End Try
     End Sub
 End Class
@@ -106,9 +109,11 @@ Public Class QuarantineListTests
                 Assert.Equal(New List(Of String) From {Blocked & "|Execution blocked", Locked & "|Security locked", Quarantined & "|Quarantined"}, Rows)
             End Using
         Finally
-            For Each Record In Records
-                Vault.DeleteValue(Record.Key, False)
-            Next
+            Using Fresh As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault")
+                For Each Record In Records
+                    Fresh.DeleteValue(Record.Key, False)
+                Next
+            End Using
         End Try
     End Sub
 
@@ -196,7 +201,10 @@ Public Class WhiteListTests
                 Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
             End Using
         Finally
-            If Saved Is Nothing Then Key.DeleteValue("Settings", False) Else Key.SetValue("Settings", Saved)
+            ' A fresh handle, closed at once: Mono drops changes made through a key that another handle closed since.
+            Using Fresh As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
+                If Saved Is Nothing Then Fresh.DeleteValue("Settings", False) Else Fresh.SetValue("Settings", Saved)
+            End Using
         End Try
     End Sub
 End Class
