@@ -70,21 +70,12 @@ Public Class ServiceControlTests
 
     <Fact>
     Public Sub CallServiceSavesTheSettingsAndSendsCommand201()
-        Dim Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
-        Dim Saved As Object = Key.GetValue("Settings")
-        Try
-            WithHost(Process.GetCurrentProcess().Id, Sub(Window)
-                                                         Window.Settings.ExclusionPaths = "/srv/data;"
-                                                         Window.CallService()
-                                                         Assert.Equal({"201"}, IO.File.ReadAllLines(Control))
-                                                         Assert.Contains("""ExclusionPaths"":""/srv/data;""", CStr(Key.GetValue("Settings")))
-                                                     End Sub)
-        Finally
-            ' A fresh handle, closed at once: Mono drops changes made through a key that another handle closed since.
-            Using Fresh As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
-                If Saved Is Nothing Then Fresh.DeleteValue("Settings", False) Else Fresh.SetValue("Settings", Saved)
-            End Using
-        End Try
+        KeepingSettings(Sub() WithHost(Process.GetCurrentProcess().Id, Sub(Window)
+                                                                           Window.Settings.ExclusionPaths = "/srv/data;"
+                                                                           Window.CallService()
+                                                                           Assert.Equal({"201"}, IO.File.ReadAllLines(Control))
+                                                                           Assert.Contains("""ExclusionPaths"":""/srv/data;""", SavedSettings())
+                                                                       End Sub))
     End Sub
 End Class
 
@@ -161,6 +152,23 @@ Public Class EventLogMenuTests
 End Class
 
 Friend Module Dialogs
+    Friend Function SavedSettings() As String
+        Return CStr(Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("Settings", ""))
+    End Function
+
+    ' Runs Check, then puts the saved settings back through a fresh key: Mono drops changes made through a
+    ' key that another handle has closed since, and the test host ends without writing the registry out.
+    Friend Sub KeepingSettings(Check As Action)
+        Dim Saved As Object = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia").GetValue("Settings")
+        Try
+            Check()
+        Finally
+            Using Fresh As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
+                If Saved Is Nothing Then Fresh.DeleteValue("Settings", False) Else Fresh.SetValue("Settings", Saved)
+            End Using
+        End Try
+    End Sub
+
     ' Runs Action on Window while a timer closes every message box it opens, as a user pressing OK would.
     Friend Sub Answering(Window As Global.IxlaLia.Form1, Action As Action)
         Using Closer As New Timer With {.Interval = 100}
@@ -178,34 +186,27 @@ End Module
 Public Class WhiteListTests
     <Fact>
     Public Sub WhiteListsTakeNewEntriesOnceRefuseSubfoldersAndRemoveAnEntry()
-        Dim Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
-        Dim Saved As Object = Key.GetValue("Settings")
         Dim Folder As String = "/tmp/wl-" & Guid.NewGuid().ToString("N")
-        Try
-            Using Window As New Global.IxlaLia.Form1
-                Window.Show()
-                Window.Settings.ExclusionPaths = ""
-                Window.Settings.ExclusionApps = ""
-                Answering(Window, Sub()
-                                      Window.Addw(Folder & "/tool")
-                                      Window.Addw(Folder & "/tool")
-                                      Window.Addp(Folder)
-                                      Window.Addp(Folder & "/sub")
-                                      Window.Addp(Folder.ToUpper())
-                                  End Sub)
-                Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
-                Assert.Equal(Folder & "/tool;", Window.Settings.ExclusionApps)
-                Assert.Contains("""ExclusionApps"":""" & Folder & "/tool;""", CStr(Key.GetValue("Settings")))
-                Window.DELwA(Folder & "/tool")
-                Assert.Equal("", Window.Settings.ExclusionApps)
-                Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
-            End Using
-        Finally
-            ' A fresh handle, closed at once: Mono drops changes made through a key that another handle closed since.
-            Using Fresh As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia")
-                If Saved Is Nothing Then Fresh.DeleteValue("Settings", False) Else Fresh.SetValue("Settings", Saved)
-            End Using
-        End Try
+        KeepingSettings(Sub()
+                            Using Window As New Global.IxlaLia.Form1
+                                Window.Show()
+                                Window.Settings.ExclusionPaths = ""
+                                Window.Settings.ExclusionApps = ""
+                                Answering(Window, Sub()
+                                                      Window.Addw(Folder & "/tool")
+                                                      Window.Addw(Folder & "/tool")
+                                                      Window.Addp(Folder)
+                                                      Window.Addp(Folder & "/sub")
+                                                      Window.Addp(Folder.ToUpper())
+                                                  End Sub)
+                                Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
+                                Assert.Equal(Folder & "/tool;", Window.Settings.ExclusionApps)
+                                Assert.Contains("""ExclusionApps"":""" & Folder & "/tool;""", SavedSettings())
+                                Window.DELwA(Folder & "/tool")
+                                Assert.Equal("", Window.Settings.ExclusionApps)
+                                Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
+                            End Using
+                        End Sub)
     End Sub
 End Class
 
