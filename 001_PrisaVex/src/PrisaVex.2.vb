@@ -435,37 +435,45 @@ Partial Public Class PrisaVex
         Catch ex As Exception
         End Try
     End Sub
+    ''' <summary>
+    ''' The vault's AES-CBC transform, one way or the other: a 256-bit key derived from the fixed
+    ''' password and salt, and the fixed vector.
+    ''' </summary>
+    Private Shared Function VaultTransform(Encrypting As Boolean) As System.Security.Cryptography.ICryptoTransform
+        Dim Password As String = "<PASSWORD>"
+        Dim Salt As String = "<SALT>"
+        Dim HashAlgorithm As String = "SHA1"
+        Dim PasswordIterations As Integer = 2
+        Dim InitialVector As String = "@1B2c3D4e5F6g7H8"
+        Dim KeySize As Integer = 256
+
+        Dim initialVectorBytes As Byte()
+        initialVectorBytes = System.Text.Encoding.ASCII.GetBytes(InitialVector)
+
+        Dim saltValueBytes As Byte()
+        saltValueBytes = System.Text.Encoding.ASCII.GetBytes(Salt)
+
+        Dim password1 As New System.Security.Cryptography.PasswordDeriveBytes(
+            Password, saltValueBytes, HashAlgorithm, PasswordIterations
+        )
+
+        Dim keyBytes As Byte()
+        ' 256 / 8 = 32 key bytes. The vector is 16 ASCII bytes, one AES block.
+        keyBytes = password1.GetBytes(CInt(KeySize / 8))
+
+        Dim symmetricKey As New System.Security.Cryptography.RijndaelManaged()
+        symmetricKey.Mode = System.Security.Cryptography.CipherMode.CBC
+
+        If Encrypting Then Return symmetricKey.CreateEncryptor(keyBytes, initialVectorBytes)
+        Return symmetricKey.CreateDecryptor(keyBytes, initialVectorBytes)
+    End Function
     Public Shared Function Decrypt(cipherText As String) As String
         Try
-            Dim Password As String = "<PASSWORD>"
-            Dim Salt As String = "<SALT>"
-            Dim HashAlgorithm As String = "SHA1"
-            Dim PasswordIterations As Integer = 2
-            Dim InitialVector As String = "@1B2c3D4e5F6g7H8"
-            Dim KeySize As Integer = 256
-
-            Dim initialVectorBytes As Byte()
-            initialVectorBytes = System.Text.Encoding.ASCII.GetBytes(InitialVector)
-
-            Dim saltValueBytes As Byte()
-            saltValueBytes = System.Text.Encoding.ASCII.GetBytes(Salt)
-
             Dim cipherTextBytes As Byte()
             cipherTextBytes = System.Convert.FromBase64String(cipherText)
 
-            Dim password1 As New System.Security.Cryptography.PasswordDeriveBytes(
-                Password, saltValueBytes, HashAlgorithm, PasswordIterations
-            )
-
-            Dim keyBytes As Byte()
-            ' 256 / 8 = 32 key bytes. The vector is 16 ASCII bytes, one AES block.
-            keyBytes = password1.GetBytes(CInt(KeySize / 8))
-
-            Dim symmetricKey As New System.Security.Cryptography.RijndaelManaged()
-            symmetricKey.Mode = System.Security.Cryptography.CipherMode.CBC
-
             Dim decryptor As System.Security.Cryptography.ICryptoTransform
-            decryptor = symmetricKey.CreateDecryptor(keyBytes, initialVectorBytes)
+            decryptor = VaultTransform(False)
             Dim memoryStream As System.IO.MemoryStream
             memoryStream = New System.IO.MemoryStream(cipherTextBytes)
 
@@ -494,22 +502,9 @@ Partial Public Class PrisaVex
     ''' The exact inverse of Decrypt: UTF8 text in, Base64 of the AES-CBC ciphertext out.
     ''' </summary>
     Public Shared Function Encrypt(plainText As String) As String
-        Dim Password As String = "<PASSWORD>"
-        Dim Salt As String = "<SALT>"
-        Dim HashAlgorithm As String = "SHA1"
-        Dim PasswordIterations As Integer = 2
-        Dim InitialVector As String = "@1B2c3D4e5F6g7H8"
-        Dim KeySize As Integer = 256
-
-        Dim password1 As New System.Security.Cryptography.PasswordDeriveBytes(
-            Password, System.Text.Encoding.ASCII.GetBytes(Salt), HashAlgorithm, PasswordIterations)
-        Dim symmetricKey As New System.Security.Cryptography.RijndaelManaged()
-        symmetricKey.Mode = System.Security.Cryptography.CipherMode.CBC
-        Dim encryptor As System.Security.Cryptography.ICryptoTransform
-        encryptor = symmetricKey.CreateEncryptor(password1.GetBytes(CInt(KeySize / 8)), System.Text.Encoding.ASCII.GetBytes(InitialVector))
         Using memoryStream As New System.IO.MemoryStream
             Using cryptoStream As New System.Security.Cryptography.CryptoStream(
-                memoryStream, encryptor, System.Security.Cryptography.CryptoStreamMode.Write)
+                memoryStream, VaultTransform(True), System.Security.Cryptography.CryptoStreamMode.Write)
                 Dim plainTextBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(plainText)
                 cryptoStream.Write(plainTextBytes, 0, plainTextBytes.Length)
                 cryptoStream.FlushFinalBlock()
