@@ -440,7 +440,7 @@ Partial Class Form1
         'StatusPanelMain
         '
         Me.StatusPanelMain.Dock = DockStyle.Fill
-        Me.StatusPanelMain.Controls.AddRange(New Control() {Me.PictureBox54, Me.Panel27, Me.Panel25, Me.Label55, Me.Label56, Me.PictureBox66, Me.Label35, Me.Panel6, Me.Panel8, Me.Panel13})
+        Me.StatusPanelMain.Controls.AddRange(New Control() {Me.PictureBox54, Me.Panel27, Me.Panel25, Me.Label55, Me.Label56, Me.PictureBox66, Me.Label35, Me.Panel6, Me.Panel8, Me.Panel13, Me.PictureBox62, Me.PictureBox61, Me.PictureBox60, Me.PictureBox63, Me.PictureBox9})
         '
         'GeneralSettingsPanelMain
         '
@@ -667,7 +667,7 @@ Partial Class Form1
         '
         Me.SmartScanPanelMain.Dock = DockStyle.Fill
         Me.SmartScanPanelMain.Visible = False
-        Me.SmartScanPanelMain.Controls.AddRange(New Control() {Me.Panel11, Me.PictureBox30, Me.Label24, Me.PictureBox31, Me.Panel18, Me.PictureBox46, Me.Label33, Me.PictureBox47, Me.Panel10, Me.PictureBox38, Me.Label29, Me.PictureBox39, Me.Panel12, Me.Label38, Me.Panel33, Me.Label14, Me.Label16, Me.Label18, Me.Label17, Me.Panel5, Me.PictureBox9, Me.Label11, Me.PictureBox62, Me.PictureBox61, Me.PictureBox60, Me.PictureBox1, Me.PictureBox63, Me.Label8, Me.PictureBox65, Me.Panel28, Me.PictureBox67, Me.Panel34, Me.Label25, Me.PictureBox68, Me.Panel36})
+        Me.SmartScanPanelMain.Controls.AddRange(New Control() {Me.Panel11, Me.PictureBox30, Me.Label24, Me.PictureBox31, Me.Panel18, Me.PictureBox46, Me.Label33, Me.PictureBox47, Me.Panel10, Me.PictureBox38, Me.Label29, Me.PictureBox39, Me.Panel12, Me.Label38, Me.Panel33, Me.Label14, Me.Label16, Me.Label18, Me.Label17, Me.Panel5, Me.Label11, Me.PictureBox1, Me.Label8, Me.PictureBox65, Me.Panel28, Me.PictureBox67, Me.Panel34, Me.Label25, Me.PictureBox68, Me.Panel36})
         '
         'Label15
         '
@@ -705,8 +705,10 @@ Partial Class Form1
         '
         'PictureBox9
         '
-        Me.PictureBox9.Location = New Point(210, 10)
-        Me.PictureBox9.Size = New Size(180, 18)
+        Me.PictureBox9.Location = New Point(420, 270)
+        Me.PictureBox9.Size = New Size(90, 24)
+        Me.PictureBox9.BackColor = Color.SteelBlue
+        Me.ToolTip1.SetToolTip(Me.PictureBox9, "Donate")
         '
         'Label11
         '
@@ -716,18 +718,24 @@ Partial Class Form1
         '
         'PictureBox62
         '
-        Me.PictureBox62.Location = New Point(210, 50)
-        Me.PictureBox62.Size = New Size(180, 18)
+        Me.PictureBox62.Location = New Point(20, 270)
+        Me.PictureBox62.Size = New Size(90, 24)
+        Me.PictureBox62.BackColor = Color.SteelBlue
+        Me.ToolTip1.SetToolTip(Me.PictureBox62, "Product site")
         '
         'PictureBox61
         '
-        Me.PictureBox61.Location = New Point(210, 70)
-        Me.PictureBox61.Size = New Size(180, 18)
+        Me.PictureBox61.Location = New Point(120, 270)
+        Me.PictureBox61.Size = New Size(90, 24)
+        Me.PictureBox61.BackColor = Color.SteelBlue
+        Me.ToolTip1.SetToolTip(Me.PictureBox61, "Video channel")
         '
         'PictureBox60
         '
-        Me.PictureBox60.Location = New Point(210, 90)
-        Me.PictureBox60.Size = New Size(180, 18)
+        Me.PictureBox60.Location = New Point(220, 270)
+        Me.PictureBox60.Size = New Size(90, 24)
+        Me.PictureBox60.BackColor = Color.SteelBlue
+        Me.ToolTip1.SetToolTip(Me.PictureBox60, "Social page")
         '
         'PictureBox1
         '
@@ -736,8 +744,10 @@ Partial Class Form1
         '
         'PictureBox63
         '
-        Me.PictureBox63.Location = New Point(210, 130)
-        Me.PictureBox63.Size = New Size(180, 18)
+        Me.PictureBox63.Location = New Point(320, 270)
+        Me.PictureBox63.Size = New Size(90, 24)
+        Me.PictureBox63.BackColor = Color.SteelBlue
+        Me.ToolTip1.SetToolTip(Me.PictureBox63, "Send feedback mail")
         '
         'Label8
         '
