@@ -30,8 +30,11 @@ Public Class Host
         Do
             Threading.Thread.Sleep(200)
             If Not File.Exists(control) Then Continue Do
-            ' A stop request stays in the file while OnStop runs, so the service shows as stop pending.
-            For Each request As String In File.ReadAllLines(control)
+            Dim requests As String() = File.ReadAllLines(control)
+            ' A stop request stays in the file while OnStop runs, so the service shows as stop pending;
+            ' other requests are taken out first, so one sent while they run waits for the next round.
+            If Not requests.Contains("stop") Then File.Delete(control)
+            For Each request As String In requests
                 If request = "stop" Then
                     Invoke(service, "OnStop", New Object() {})
                     Console.WriteLine(name & " stopped")
@@ -40,7 +43,6 @@ Public Class Host
                     Invoke(service, "OnCustomCommand", New Object() {CInt(request)})
                 End If
             Next
-            File.Delete(control)
         Loop
     End Sub
 
