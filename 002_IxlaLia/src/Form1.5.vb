@@ -515,8 +515,7 @@ Partial Public Class Form1
     End Function
 
     ' Launches an asynchronous restore for a specific quarantine entry identified by (fn,method,tag).
-    ' The grid is NOT refreshed automatically because the caller is the one that knows whether
-    ' refresh makes sense.
+    ' The grid reloads when the last running operation ends (SetQuarantineUiBusy).
     Private Function StartRestoreAsync(fn As String, method As String, tag As String, addToExceptions As Boolean, onDone As Action(Of Boolean)) As Boolean
         ' Returns False without starting when another operation is running or this path is already
         ' busy.
@@ -575,10 +574,8 @@ Partial Public Class Form1
                           Sub(ok As Boolean)
                               Try
                                   Invoke(Sub()
-                                             ' The grid is reloaded only after a successful
-                                             ' restore. A failed restore leaves it unchanged, but
-                                             ' the file count is still updated.
-                                             If ok Then RefreshQuarantine()
+                                             ' The file count is updated whether or not the restore
+                                             ' succeeded.
                                              Dim s = CountFiles()
                                              Label12.Text = s.Item(0)
                                          End Sub)
@@ -607,8 +604,6 @@ Partial Public Class Form1
                        Sub()
                            Try
                                Invoke(Sub()
-                                          ' After a wipe the grid is always reloaded.
-                                          RefreshQuarantine()
                                           Dim s = CountFiles()
                                           Label12.Text = s.Item(0)
                                       End Sub)
