@@ -23,7 +23,7 @@ Partial Public Class PrisaVex
                 Try
                     ' MainModule throws for processes this service cannot open. Those processes
                     ' are skipped.
-                    If mProcess.MainModule.ModuleName = "explorer.exe" Then
+                    If String.Equals(mProcess.MainModule.ModuleName, "explorer.exe", StringComparison.OrdinalIgnoreCase) Then
                         Exit Sub
                     End If
                 Catch ex As Exception
@@ -50,13 +50,11 @@ Partial Public Class PrisaVex
             ' Other values of A only restart the shell and write nothing.
             Select Case A
                 Case 1
-                    Dim crKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                     ' The leading "0" is the type prefix that Mesaj also puts before the text.
-                    crKey.SetValue("MSG", "0Block execution policies have been successfully applied")
+                    Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSG", "0Block execution policies have been successfully applied")
                     CreateLog("Proactivity settings applied", "Block execution policies successfully applied", EventLogEntryType.Warning, True, 8)
                 Case 2
-                    Dim crKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
-                    crKey.SetValue("MSG", "0Block execution policies have been successfully deleted")
+                    Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSG", "0Block execution policies have been successfully deleted")
                     CreateLog("Proactivity settings disabled", "Block execution policies successfully deleted", EventLogEntryType.Warning, True, 8)
             End Select
         Catch ex As Exception
@@ -70,17 +68,19 @@ Partial Public Class PrisaVex
     ''' </summary>
     Public Function CheckifExistsSRP(ByVal Path As String, Optional ByVal PathID As Integer = 0) As String
         Try
-            Dim adKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\" & PathID & "\Paths", True)
-            For Each Subkey As String In adKey.GetSubKeyNames
-                Try
-                    If adKey.OpenSubKey(Subkey).GetValue("ItemData").ToString.Trim.ToLower = Path.Trim.ToLower Then
-                        Return Subkey
-                    End If
-                Catch
-                End Try
+            Using adKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\" & PathID & "\Paths", True)
+                For Each Subkey As String In adKey.GetSubKeyNames
+                    Try
+                        Using ItemKey As Microsoft.Win32.RegistryKey = adKey.OpenSubKey(Subkey)
+                            If ItemKey.GetValue("ItemData").ToString.Trim.ToLower = Path.Trim.ToLower Then
+                                Return Subkey
+                            End If
+                        End Using
+                    Catch
+                    End Try
 
-            Next
-            adKey.Close()
+                Next
+            End Using
         Catch
         End Try
         Return ""
@@ -95,14 +95,12 @@ Partial Public Class PrisaVex
             Dim newGuid As Guid = System.Guid.NewGuid()
             Dim nKey As String = "{" & newGuid.ToString() & "}"
 
-            Dim adKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\" & PathID & "\Paths\" & nKey, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             ' ExpandString lets Windows expand environment variables written in the path.
-            adKey.SetValue("ItemData", Path, Microsoft.Win32.RegistryValueKind.ExpandString)
+            Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\" & PathID & "\Paths\" & nKey, "ItemData", Path, Microsoft.Win32.RegistryValueKind.ExpandString)
             If CreatVaultReg Then
-                Dim crKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
                 ' The vault entry uses the same GUID name as the rule, so the rule and its record
                 ' can be matched.
-                crKey.SetValue(nKey, Encrypt("SRP|" & Now.Ticks & "|" & Path))
+                Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia\Vault", nKey, Encrypt("SRP|" & Now.Ticks & "|" & Path))
             End If
             Return True
         Catch ex As Exception
@@ -428,10 +426,9 @@ Partial Public Class PrisaVex
     Public Sub Mesaj(ByVal Tip As String, ByVal Text As String)
 
         Try
-            Dim crKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree)
             ' The value is Tip followed by Text with no separator. Example: Tip "0" and Text
             ' "Done" store "0Done".
-            crKey.SetValue("MSG", Tip + Text)
+            Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSG", Tip + Text)
         Catch ex As Exception
         End Try
     End Sub
@@ -515,16 +512,16 @@ Partial Public Class PrisaVex
     Public Shared Sub CreateLog(ByVal Titlu As String, ByVal Mesaj As String, ByVal tip As EventLogEntryType, ByVal Repair As Boolean, ByVal ID As Integer)
         If Repair Then
             Try
-                Dim objServiceController As New System.ServiceProcess.ServiceController("EventLog")
-                If objServiceController.Status = System.ServiceProcess.ServiceControllerStatus.Stopped Then
-                    ' A stopped event log service is set to start automatically and then started,
-                    ' so the entry below can be written.
-                    CMDcuRSP("sc config ""EventLog"" start= auto")
-                    objServiceController.Start()
-                Else
-                    Exit Try
-                End If
-                objServiceController = Nothing
+                Using objServiceController As New System.ServiceProcess.ServiceController("EventLog")
+                    If objServiceController.Status = System.ServiceProcess.ServiceControllerStatus.Stopped Then
+                        ' A stopped event log service is set to start automatically and then started,
+                        ' so the entry below can be written.
+                        CMDcuRSP("sc config ""EventLog"" start= auto")
+                        objServiceController.Start()
+                    Else
+                        Exit Try
+                    End If
+                End Using
             Catch
             End Try
 
@@ -535,9 +532,9 @@ Partial Public Class PrisaVex
             If EventLog.SourceExists(Titlu, ".") = False Then
                 EventLog.CreateEventSource(Titlu, "IxlaLia", ".")
             End If
-            Dim myLog As EventLog
-            myLog = New EventLog("IxlaLia", ".", Titlu)
-            myLog.WriteEntry(Mesaj, tip, ID)
+            Using myLog As New EventLog("IxlaLia", ".", Titlu)
+                myLog.WriteEntry(Mesaj, tip, ID)
+            End Using
         Catch ex As Exception
         End Try
     End Sub

@@ -296,8 +296,7 @@ Partial Public Class PrisaVex
             If Not mText Like "*Actions taken: *" AndAlso Tip < 4 Then Exit Sub
             ' An exact repeat of the previous report is dropped, so the same detection arriving
             ' several times produces one message and one event-log entry.
-            If mText = LastTextS Then Exit Sub
-            LastTextS = mText
+            If Interlocked.Exchange(Of String)(LastTextS, mText) = mText Then Exit Sub
             Mesaj("1", mText)
             Select Case Tip
                 Case 0
@@ -404,17 +403,17 @@ Partial Public Class PrisaVex
             If CreateSRP(E, True, 0) Then
                 KillExplorer(0)
                 ' Every path that returns 1 or 2 also sets MSGV to "0".
-                Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue("MSGV", "0")
+                Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "0")
                 Return 2
             Else
                 If Lock(E) Then
-                    Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue("MSGV", "0")
+                    Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "0")
                     Return 2
                 Else
                     If FileCop Then
                         Try
-                            Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue(VU, Encrypt(E & "|" & Now.Ticks))
-                            Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue("MSGV", "0")
+                            Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia\Vault", VU, Encrypt(E & "|" & Now.Ticks))
+                            Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "0")
                             Return 1
                         Catch
                         End Try
@@ -428,11 +427,15 @@ Partial Public Class PrisaVex
                 Try
                     Using TKey As RegistryKey = Registry.LocalMachine.CreateSubKey(TRegK)
                         ' If an entry already starts with this path plus "|", no second record is
-                        ' added for the same file and the code jumps to label 20.
+                        ' added for the same file: the new copy replaces that entry's copy, the
+                        ' entry takes the new time and the code jumps to label 20.
                         For Each Tv In TKey.GetValueNames
                             Try
                                 Dim TA As String = Decrypt(TKey.GetValue(Tv))
                                 If TA.StartsWith(E + "|") Then
+                                    File.Copy(DT, IO.Path.Combine(VD, Tv), True)
+                                    File.Delete(DT)
+                                    TKey.SetValue(Tv, Encrypt(E & "|" & Now.Ticks))
                                     GoTo 20
                                 End If
                             Catch
@@ -442,11 +445,11 @@ Partial Public Class PrisaVex
                 Catch
                 End Try
                 Try
-                    Registry.LocalMachine.CreateSubKey(TRegK, RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue(VU, Encrypt(E & "|" & Now.Ticks))
+                    Registry.SetValue("HKEY_LOCAL_MACHINE\" & TRegK, VU, Encrypt(E & "|" & Now.Ticks))
                 Catch
                 End Try
 20:
-                Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue("MSGV", "0")
+                Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "0")
                 Return 1
             End If
             Return 3

@@ -312,7 +312,10 @@ Partial Public Class PrisaVex
                     Case "-911"
                         ' Uninstalls through the installer first, then stops the running
                         ' service and deletes it with sc in case it is still registered.
-                        ManagedInstallerClass.InstallHelper(New String() {"/u", System.Reflection.Assembly.GetExecutingAssembly.Location})
+                        Try
+                            ManagedInstallerClass.InstallHelper(New String() {"/u", System.Reflection.Assembly.GetExecutingAssembly.Location})
+                        Catch ex As Exception
+                        End Try
                         Threading.Thread.Sleep(100)
                         Try
                             Dim ServiceController1 As New ServiceController("PrisaVex")

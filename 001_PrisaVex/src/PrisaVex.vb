@@ -97,17 +97,19 @@ Partial Public Class PrisaVex
                 dinfo.Attributes = FileAttributes.Hidden
             Catch : End Try
             Try
-                Dim myBitmap As New Bitmap(250, 250)
+                Using myBitmap As New Bitmap(250, 250)
 
-                ' Get the Graphics object from myBitmap.
-                Dim gr_dest As Graphics = Graphics.FromImage(myBitmap)
+                    ' Get the Graphics object from myBitmap.
+                    Using gr_dest As Graphics = Graphics.FromImage(myBitmap)
 
-                ' Draw image1 at (0, 0) on gr_dest.
-                Dim x1 As Integer = 0
-                Dim y1 As Integer = 0
-                gr_dest.DrawImage(My.Resources.Idummy, New Point(x1, y1))
+                        ' Draw image1 at (0, 0) on gr_dest.
+                        Dim x1 As Integer = 0
+                        Dim y1 As Integer = 0
+                        gr_dest.DrawImage(My.Resources.Idummy, New Point(x1, y1))
+                    End Using
 
-                myBitmap.Save(X & "___IxlaLia_Trap_Folder\dummy.bmp", Imaging.ImageFormat.Bmp)
+                    myBitmap.Save(X & "___IxlaLia_Trap_Folder\dummy.bmp", Imaging.ImageFormat.Bmp)
+                End Using
             Catch ex As Exception
             End Try
             Try
@@ -131,7 +133,7 @@ Partial Public Class PrisaVex
 
                 Dim fs As New FileSystemWatcher
                 FWatchers.Add(fs)
-                FWatchers(FWatchers.Count - 1).Path = X
+                FWatchers(FWatchers.Count - 1).Path = X & "___IxlaLia_Trap_Folder"
                 FWatchers(FWatchers.Count - 1).IncludeSubdirectories = True
                 AddHandler FWatchers(FWatchers.Count - 1).Deleted, Sub()
                                                                        ResetTrapsDelayer()
@@ -176,7 +178,9 @@ Partial Public Class PrisaVex
 
         End Try
         Try
-            If Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows Defender\Windows Defender Exploit Guard\Controlled Folder Access", RegistryKeyPermissionCheck.ReadSubTree).GetValue("EnableControlledFolderAccess", "0") <> "0" Then GoTo 10
+            Using CfaKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows Defender\Windows Defender Exploit Guard\Controlled Folder Access", RegistryKeyPermissionCheck.ReadSubTree)
+                If CfaKey.GetValue("EnableControlledFolderAccess", "0") <> "0" Then GoTo 10
+            End Using
         Catch
         End Try
         Try
@@ -221,8 +225,7 @@ Partial Public Class PrisaVex
                     AccessControlType.Deny))
 
             dInfo.SetAccessControl(fSecurity)
-            Dim mkey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault", RegistryKeyPermissionCheck.ReadWriteSubTree)
-            mkey.SetValue(Encrypt(Path), Encrypt("LOCK|" & Now.Ticks))
+            Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia\Vault", Encrypt(Path), Encrypt("LOCK|" & Now.Ticks))
             Lock = True
         Catch ex As Exception
             Lock = False
@@ -479,13 +482,14 @@ Restart:
                             AppDataFolders.Add(iPath & "AppData\Roaming\*\")
                             AppDataFolders.Add(iPath & "AppData\Local\Temp\Rar*\")
                             AppDataFolders.Add(iPath & "AppData\Local\Temp\7z*\")
-                            AppDataFolders.Add(iPath & "AppData\Local\Temp\wz*")
+                            AppDataFolders.Add(iPath & "AppData\Local\Temp\wz*\")
                             AppDataFolders.Add(iPath & "AppData\Local\Temp\*.zip\")
                         End If
                     End Using
                 Catch ex As Exception
                 End Try
             Next
+            .Close()
         End With
     End Sub
     Sub RMakePathList()

@@ -3,6 +3,7 @@
 ' reads what the scm host (Host.vb) records and hands stop and custom-command requests to it.
 Namespace Global.System.ServiceProcess
     Public Class ServiceController
+        Inherits Global.System.ComponentModel.Component
         Private ReadOnly mName As String
 
         Public Sub New(name As String)

@@ -317,6 +317,27 @@ Public Class EngineHeuristicsTests
         Assert.Equal("", Engine.CheckifExistsSRP(Rule))
         Assert.False(Engine.DeleteSRP(Rule))
     End Sub
+
+    <Fact>
+    Public Sub OnlyADeletionInATrapFolderRestartsTheTrapReset()
+        Dim Engine As New PrisaVex.PrisaVex
+        Dim Drive As String = IO.Path.Combine(IO.Path.GetTempPath(), "traps-" & Guid.NewGuid().ToString("N")) & "/"
+        IO.Directory.CreateDirectory(Drive)
+        IO.File.WriteAllText(Drive & "other.txt", "x")
+        Engine.TrapFolder(Drive)
+        Try
+            Engine.FWatchers(0).EnableRaisingEvents = True
+            IO.File.Delete(Drive & "other.txt")
+            Threading.Thread.Sleep(1500)
+            Assert.False(Engine.TimerTraps.Enabled)
+            IO.File.Delete(Drive & "___IxlaLia_Trap_Folder/dummy.txt")
+            WaitFor(Function() Engine.TimerTraps.Enabled)
+            Assert.True(Engine.TimerTraps.Enabled)
+        Finally
+            Engine.TimerTraps.Enabled = False
+            Engine.FWatchers(0).Dispose()
+        End Try
+    End Sub
 End Class
 
 Friend Module StandIn
