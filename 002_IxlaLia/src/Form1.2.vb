@@ -42,8 +42,8 @@ Partial Public Class Form1
         Try
             ' MSGV is a one-shot flag. It is cleared right after reading, and only the value "0"
             ' causes a quarantine refresh. Any other value is discarded.
-            Dim msg As String = Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", RegistryKeyPermissionCheck.ReadWriteSubTree).GetValue("MSGV", "")
-            Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue("MSGV", "")
+            Dim msg As String = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "")
+            Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "")
             If msg = "0" Then
                 RefreshQuarantine()
             End If
@@ -86,38 +86,38 @@ Partial Public Class Form1
         If Not ENG Then
             Try
                 Try
-                    Dim sc As New ServiceProcess.ServiceController("PrisaVex")
+                    Using sc As New ServiceProcess.ServiceController("PrisaVex")
 
-                    Label56.Tag = sc.Status.ToString()
+                        Label56.Tag = sc.Status.ToString()
 
-                    Dim TSV As System.Threading.Thread
-                    ' Each state uses the same index for the ImageList2 status picture and the
-                    ' tray icon: 0 running, 1 stopped, 2 anything else such as pending or paused.
-                    Select Case sc.Status
-                        Case ServiceProcess.ServiceControllerStatus.Running
-                            ENG2 = False
-                            Label55.Text = "You are protected"
-                            PictureBox66.Tag = "Stop"
-                            PictureBox54.Image = ImageList2.Images(0)
-                            ChangeIcon(0)
-                        Case ServiceProcess.ServiceControllerStatus.Stopped
-                            Label55.Text = "You are at risk"
-                            PictureBox66.Tag = "Start"
-                            PictureBox54.Image = ImageList2.Images(1)
-                            ChangeIcon(1)
-                            ' A new restart thread is started on every check that finds the
-                            ' service stopped, which is once a second while it stays stopped.
-                            TSV = New System.Threading.Thread(AddressOf TrystartS)
-                            TSV.Start()
-                        Case Else
-                            ENG2 = False
-                            Label56.Tag = "Working"
-                            PictureBox66.Tag = "Working"
-                            Label55.Text = "You are at risk"
-                            PictureBox54.Image = ImageList2.Images(2)
-                            ChangeIcon(2)
-                    End Select
-                    sc = Nothing
+                        Dim TSV As System.Threading.Thread
+                        ' Each state uses the same index for the ImageList2 status picture and the
+                        ' tray icon: 0 running, 1 stopped, 2 anything else such as pending or paused.
+                        Select Case sc.Status
+                            Case ServiceProcess.ServiceControllerStatus.Running
+                                ENG2 = False
+                                Label55.Text = "You are protected"
+                                PictureBox66.Tag = "Stop"
+                                PictureBox54.Image = ImageList2.Images(0)
+                                ChangeIcon(0)
+                            Case ServiceProcess.ServiceControllerStatus.Stopped
+                                Label55.Text = "You are at risk"
+                                PictureBox66.Tag = "Start"
+                                PictureBox54.Image = ImageList2.Images(1)
+                                ChangeIcon(1)
+                                ' A new restart thread is started on every check that finds the
+                                ' service stopped, which is once a second while it stays stopped.
+                                TSV = New System.Threading.Thread(AddressOf TrystartS)
+                                TSV.Start()
+                            Case Else
+                                ENG2 = False
+                                Label56.Tag = "Working"
+                                PictureBox66.Tag = "Working"
+                                Label55.Text = "You are at risk"
+                                PictureBox54.Image = ImageList2.Images(2)
+                                ChangeIcon(2)
+                        End Select
+                    End Using
                 Catch ex As Exception
                     Label56.Tag = "Service error"
                     Label55.Text = "You are at risk"
@@ -159,9 +159,9 @@ Partial Public Class Form1
                     ' type followed by the text, e.g. "1Ransomware definitions updated" gives a
                     ' warning balloon reading "Ransomware definitions updated" and also refreshes
                     ' the database version.
-                    Dim msg As String = Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", RegistryKeyPermissionCheck.ReadWriteSubTree).GetValue("MSG", "")
+                    Dim msg As String = Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSG", "")
                     If msg <> "" Then
-                        Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia", RegistryKeyPermissionCheck.ReadWriteSubTree).SetValue("MSG", "")
+                        Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSG", "")
                         If msg = "UP" Then
                             ' A window at 0,0 is treated as never placed. It is centred both
                             ' before and after restoring, since restoring can move it.
@@ -281,12 +281,13 @@ Partial Public Class Form1
         If X = LastIdonID Then Exit Sub
 
         Try
-            Dim sc As New ServiceProcess.ServiceController("PrisaVex")
-            If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
+            Using sc As New ServiceProcess.ServiceController("PrisaVex")
+                If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
 
-            Else
+                Else
 
-            End If
+                End If
+            End Using
         Catch ex As Exception
         End Try
 

@@ -411,7 +411,7 @@ Partial Public Class Form1
                 End If
                 databaseVersion()
             Catch ex As Exception
-
+                MessageBox.Show(Me, "Can't update ransomware definitions!" + vbCrLf + ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
         End If
         Panel25.Enabled = True

@@ -111,16 +111,16 @@ Partial Public Class Form1
                         End If
                     Next
                     For x As Integer = 0 To ListBox1.Items.Count - 1
-                        ' Any path that starts with an existing entry's text counts as already
-                        ' covered.
-                        If pth.ToUpper.Trim.StartsWith(ListBox1.Items(x).ToString.ToUpper.Trim) Then
+                        ' Any path that is an existing entry's folder or lies under it counts as
+                        ' already covered.
+                        If IsSubPath(pth, ListBox1.Items(x).ToString) Then
                             ListBox1.SelectedIndex = x
                             MessageBox.Show(Me, pth & " is already excluded as subfolder of " & ListBox1.Text, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                             Exit Sub
                         End If
                         ' Existing entries under the new path are collected so the new entry can
                         ' replace them.
-                        If ListBox1.Items(x).ToString.ToUpper.Trim.StartsWith(pth.ToUpper.Trim) Then
+                        If IsSubPath(ListBox1.Items(x).ToString, pth) Then
                             If subxn > 0 Then subx = subx & vbCrLf
                             subx = subx & ListBox1.Items(x).ToString
                             subxn += 1
@@ -203,7 +203,8 @@ Partial Public Class Form1
                 ClearToolStripMenuItem.Visible = False
                 ToolStripSeparator2.Visible = False
             Case Else
-                RemoveFolderToolStripMenuItem.Visible = True
+                ' Remove acts on the selected entry, so it is offered only while one is selected.
+                RemoveFolderToolStripMenuItem.Visible = ListBox1.SelectedItems.Count > 0
                 ClearToolStripMenuItem.Visible = True
                 ToolStripSeparator2.Visible = True
         End Select
@@ -339,48 +340,49 @@ Ok:
             ' This lets "Loading..." or "Searching..." paint before the possibly long loop.
             Application.DoEvents()
             DataGridView1.SuspendLayout()
-            Dim appLog As New EventLog("IxlaLia")
-            For Each logEntry As EventLogEntry In appLog.Entries
-                Try
-                    Dim ET As String = logEntry.EntryType.ToString
+            Using appLog As New EventLog("IxlaLia")
+                For Each logEntry As EventLogEntry In appLog.Entries
                     Try
-                        ' Event IDs 0 to 8 get category names; any other ID keeps the entry type
-                        ' text.
-                        If logEntry.EventID = 0 Then ET = "Engine status"
-                        If logEntry.EventID = 1 Then ET = "Setting changed"
-                        If logEntry.EventID = 2 Then ET = "Critical error"
-                        If logEntry.EventID = 3 Then ET = "Threat detected"
-                        If logEntry.EventID = 4 Then ET = "Application"
-                        If logEntry.EventID = 5 Then ET = "File wiped"
-                        If logEntry.EventID = 6 Then ET = "File restored"
-                        If logEntry.EventID = 7 Then ET = "License changed"
-                        If logEntry.EventID = 8 Then ET = "Proactivity applied"
+                        Dim ET As String = logEntry.EntryType.ToString
+                        Try
+                            ' Event IDs 0 to 8 get category names; any other ID keeps the entry type
+                            ' text.
+                            If logEntry.EventID = 0 Then ET = "Engine status"
+                            If logEntry.EventID = 1 Then ET = "Setting changed"
+                            If logEntry.EventID = 2 Then ET = "Critical error"
+                            If logEntry.EventID = 3 Then ET = "Threat detected"
+                            If logEntry.EventID = 4 Then ET = "Application"
+                            If logEntry.EventID = 5 Then ET = "File wiped"
+                            If logEntry.EventID = 6 Then ET = "File restored"
+                            If logEntry.EventID = 7 Then ET = "License changed"
+                            If logEntry.EventID = 8 Then ET = "Proactivity applied"
+                        Catch ex As Exception
+
+                        End Try
+                        If CeCaut <> "" Then
+                            ' This is a case-insensitive substring match on source or message, using
+                            ' Like with "*" on both sides. Characters such as ? # [ typed into the
+                            ' search box act as Like wildcards, not literals.
+                            If (Not logEntry.Source.ToLower Like "*" & TextBox1.Text.Trim.ToLower & "*") AndAlso (Not logEntry.Message.ToLower Like "*" & TextBox1.Text.Trim.ToLower & "*") Then Continue For
+                        End If
+                        Dim rowx() As String = Nothing
+                        ' Column 0 stays empty for the icon set below, and column 4 holds the message.
+                        rowx = New String() {Nothing, ET,
+                            Format(logEntry.TimeGenerated, "yyyy-MM-dd HH:mm:ss"), logEntry.Source, logEntry.Message}
+                        DataGridView1.Rows.Add(rowx)
+                        ' The icon is chosen by using EventID as an index into ImageList5. The row is
+                        ' already added, so a failure here leaves it without an icon.
+                        Dim ico As Image = ImageList5.Images(logEntry.EventID)
+                        Try
+                            DataGridView1.Item(0, DataGridView1.Rows.Count - 1).Value = ico
+                        Catch exx As Exception
+
+                        End Try
                     Catch ex As Exception
 
                     End Try
-                    If CeCaut <> "" Then
-                        ' This is a case-insensitive substring match on source or message, using
-                        ' Like with "*" on both sides. Characters such as ? # [ typed into the
-                        ' search box act as Like wildcards, not literals.
-                        If (Not logEntry.Source.ToLower Like "*" & TextBox1.Text.Trim.ToLower & "*") AndAlso (Not logEntry.Message.ToLower Like "*" & TextBox1.Text.Trim.ToLower & "*") Then Continue For
-                    End If
-                    Dim rowx() As String = Nothing
-                    ' Column 0 stays empty for the icon set below, and column 4 holds the message.
-                    rowx = New String() {Nothing, ET,
-                        Format(logEntry.TimeGenerated, "yyyy-MM-dd HH:mm:ss"), logEntry.Source, logEntry.Message}
-                    DataGridView1.Rows.Add(rowx)
-                    ' The icon is chosen by using EventID as an index into ImageList5. The row is
-                    ' already added, so a failure here leaves it without an icon.
-                    Dim ico As Image = ImageList5.Images(logEntry.EventID)
-                    Try
-                        DataGridView1.Item(0, DataGridView1.Rows.Count - 1).Value = ico
-                    Catch exx As Exception
-
-                    End Try
-                Catch ex As Exception
-
-                End Try
-            Next
+                Next
+            End Using
             Try
                 ' Column 2 holds "yyyy-MM-dd HH:mm:ss" text, which sorts as text in time order.
                 ' Descending therefore puts the newest entry first.

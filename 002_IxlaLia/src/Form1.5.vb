@@ -55,7 +55,7 @@ Partial Public Class Form1
                 Dim data As String
                 For Each valueName As String In vaultKey.GetValueNames()
                     Try
-                        data = Decrypt(Registry.LocalMachine.CreateSubKey(vaultKeyPath).GetValue(valueName))
+                        data = Decrypt(vaultKey.GetValue(valueName))
                         If data.Trim <> "" Then
                             Dim ticks As Long
                             Dim method As String, filePath As String, tag As String
@@ -325,7 +325,7 @@ Partial Public Class Form1
 
         Try
             ' The policy key is deleted only when it holds a non-empty ItemData.
-            If Not String.IsNullOrEmpty(tag) AndAlso Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\0\Paths\" & tag, RegistryKeyPermissionCheck.ReadWriteSubTree).GetValue("ItemData", "") <> "" Then
+            If Not String.IsNullOrEmpty(tag) AndAlso Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\0\Paths\" & tag, "ItemData", "") <> "" Then
                 Registry.LocalMachine.DeleteSubKey("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\0\Paths\" & tag, False)
                 needExplorerRestart = True
                 srpWasCleared = True
@@ -448,7 +448,7 @@ Partial Public Class Form1
         Catch
         End Try
         Try
-            If Not String.IsNullOrEmpty(tag) AndAlso Registry.LocalMachine.CreateSubKey("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\0\Paths\" & tag, RegistryKeyPermissionCheck.ReadWriteSubTree).GetValue("ItemData", "") <> "" Then
+            If Not String.IsNullOrEmpty(tag) AndAlso Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\0\Paths\" & tag, "ItemData", "") <> "" Then
                 Registry.LocalMachine.DeleteSubKey("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\0\Paths\" & tag, False)
                 needExplorerRestart = True
             End If

@@ -120,8 +120,8 @@ Partial Public Class Form1
 
     Sub AddExcept(filename)
         Dim Opt As String = Settings.ExclusionApps
-        ' This is a case-insensitive substring test over the whole list, not per entry.
-        If Opt.ToUpper().Contains(filename.ToUpper()) Then
+        ' Each entry of the list is compared whole, ignoring case and surrounding spaces.
+        If Opt.ToUpper().Split(";"c).Any(Function(Entry) Entry.Trim = filename.ToUpper().Trim) Then
             Exit Sub
         Else
             ' The separator is added only to a non-empty list. For example, "a.exe" plus "b.exe"

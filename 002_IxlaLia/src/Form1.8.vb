@@ -88,6 +88,7 @@ Partial Public Class Form1
                     ' already gone.
                     CreateLog("File wiped", "File " & str & " has been permanently deleted.", EventLogEntryType.Warning, True, 5)
                 Catch ex As Exception
+                    MessageBox.Show(Me, "Error wiping file: " & vbNewLine & vbNewLine & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
             End If
 
@@ -220,13 +221,13 @@ Partial Public Class Form1
                 End If
             Next
             For i = 0 To ListBox1.Items.Count - 1
-                ' This is a plain string prefix test. An existing entry that starts choice already
-                ' covers it, so nothing is added.
-                If choice.ToUpper.Trim.StartsWith(ListBox1.Items(i).ToString.ToUpper.Trim) Then
+                ' An existing entry whose folder holds choice already covers it, so nothing is
+                ' added.
+                If IsSubPath(choice, ListBox1.Items(i).ToString) Then
                     ListBox1.SelectedIndex = i
                     MessageBox.Show(Me, choice & " is already excluded as subfolder of " & ListBox1.Text, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Exit Sub
-                ElseIf ListBox1.Items(i).ToString.ToUpper.Trim.StartsWith(choice.ToUpper.Trim) Then
+                ElseIf IsSubPath(ListBox1.Items(i).ToString, choice) Then
                     If matchchild > 0 Then matchchildstring &= vbNewLine
                     matchchildstring &= ListBox1.Items(i).ToString
                     matchchild += 1
@@ -406,16 +407,24 @@ Partial Public Class Form1
         If array.Count > 0 Then
             For i = 0 To array.Count - 1
                 If array(i).Trim <> "" Then
-                    ' This matches in both directions: path lies under an entry, an entry lies
-                    ' under path, or they are equal. For example, entry "C:\Data" with path "C:\"
-                    ' returns True. A blank path returns True as soon as any entry exists.
-                    If array(i).Trim.ToLower.StartsWith(path.Trim.ToLower) OrElse array(i).Trim.ToLower = path.Trim.ToLower OrElse path.Trim.ToLower.StartsWith(array(i).Trim.ToLower) Then
+                    ' Path matches when it is an entry's folder or lies under it. For example,
+                    ' entry "C:\Data" covers "C:\Data\Sub" but neither "C:\" nor "C:\Data2".
+                    If IsSubPath(path, array(i)) Then
                         Return True
                     End If
                 End If
             Next
         End If
         Return False
+    End Function
+    ''' <summary>
+    ''' True when Path is Folder or lies under it, ignoring case and surrounding spaces; a prefix
+    ''' counts only when it ends at a path separator.
+    ''' </summary>
+    Function IsSubPath(Path As String, Folder As String) As Boolean
+        Dim P As String = Path.Trim.ToUpper, F As String = Folder.Trim.ToUpper
+        If Not P.StartsWith(F) Then Return False
+        Return P.Length = F.Length OrElse F.EndsWith("\") OrElse F.EndsWith("/") OrElse P(F.Length) = "\"c OrElse P(F.Length) = "/"c
     End Function
     Function IsInWhiteApp(path As String) As Boolean
         Dim arr = Settings.ExclusionApps
@@ -435,7 +444,8 @@ Partial Public Class Form1
     End Function
 
     Private Sub DataGridView1_CellMouseDown(sender As Object, e As DataGridViewCellMouseEventArgs) Handles DataGridView1.CellMouseDown
-        If e.Button = MouseButtons.Right Then
+        ' A header has row or column index -1 and no cell to act on.
+        If e.Button = MouseButtons.Right AndAlso e.RowIndex >= 0 AndAlso e.ColumnIndex >= 0 Then
             ' A right click first makes the clicked cell current, so the context menu acts on that
             ' row.
             DataGridView1.CurrentCell = DataGridView1(e.ColumnIndex, e.RowIndex)

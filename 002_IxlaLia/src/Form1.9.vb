@@ -30,7 +30,7 @@ Partial Public Class Form1
             e.DrawBackground()
             ' A selected row is painted white, so no highlight is visible in message mode.
             If (e.State And DrawItemState.Selected) = DrawItemState.Selected Then
-                e.Graphics.FillRectangle(New SolidBrush(Color.White), e.Bounds)
+                e.Graphics.FillRectangle(Brushes.White, e.Bounds)
             End If
 
             Using Brush As New SolidBrush(Color.LightGray)

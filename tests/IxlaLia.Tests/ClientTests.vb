@@ -109,12 +109,13 @@ Public Class QuarantineListTests
     End Sub
 
     <Fact>
-    Public Sub WhiteListChecksMatchPathsBothWaysAndApplicationsExactly()
+    Public Sub WhiteListChecksMatchPathsUnderAnEntryAndApplicationsExactly()
         Using Window As New Global.IxlaLia.Form1
             Window.Settings.ExclusionPaths = "D:\Work\;"
             Window.Settings.ExclusionApps = "c:\tools\backup.exe;"
             Assert.True(Window.IsInWhitePath("d:\work\sub"))
-            Assert.True(Window.IsInWhitePath("D:\"))
+            Assert.False(Window.IsInWhitePath("D:\"))
+            Assert.False(Window.IsInWhitePath("d:\workshop\sub"))
             Assert.False(Window.IsInWhitePath("e:\work"))
             Assert.True(Window.IsInWhiteApp("C:\Tools\Backup.exe"))
             Assert.False(Window.IsInWhiteApp("c:\tools"))
@@ -147,6 +148,9 @@ Public Class EventLogMenuTests
             Window.DataGridView2.Rows.Add(New Object() {"2026-12-16", "c:\q\evil.exe", "Quarantined"})
             Assert.Equal({"Restore evil.exe from quarantine", "Restore evil.exe from quarantine and add it to white list", "Wipe evil.exe", "Remove application tool.exe from white list"},
                          MenuFor(Window, "Heuristics (multirename)", "Heuristic engine detected multirename suspicious activity done by process ""c:\q\evil.exe""." & vbCrLf & "Those are: " & vbCrLf & vbTab & "from ""c:\q\a.doc"" to ""c:\q\a.enc""" & vbCrLf & "Actions taken: " & vbCrLf & vbTab & "- process """ & Folder & "\tool.exe"" was killed." & vbCrLf))
+            ' A right click on a header opens no menu.
+            GetType(Global.IxlaLia.Form1).GetMethod("DataGridView1_CellMouseDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Window, {Window.DataGridView1, New DataGridViewCellMouseEventArgs(-1, -1, 0, 0, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))})
+            Assert.False(Window.ContextMenuStrip5.Visible)
         End Using
     End Sub
 End Class
@@ -198,13 +202,18 @@ Public Class WhiteListTests
                                                       Window.Addp(Folder)
                                                       Window.Addp(Folder & "/sub")
                                                       Window.Addp(Folder.ToUpper())
+                                                      Window.Addp(Folder & "-b")
                                                   End Sub)
-                                Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
+                                Assert.Equal(Folder & ";" & Folder & "-b;", Window.Settings.ExclusionPaths)
+                                ' With nothing selected the list's menu offers no Remove.
+                                Window.ListBox1.SelectedIndex = -1
+                                GetType(Global.IxlaLia.Form1).GetMethod("ContextMenuStrip3_Opening", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Window, {Window.ContextMenuStrip3, New ComponentModel.CancelEventArgs()})
+                                Assert.False(Window.RemoveFolderToolStripMenuItem.Available)
                                 Assert.Equal(Folder & "/tool;", Window.Settings.ExclusionApps)
                                 Assert.Contains("""ExclusionApps"":""" & Folder & "/tool;""", SavedSettings())
                                 Window.DELwA(Folder & "/tool")
                                 Assert.Equal("", Window.Settings.ExclusionApps)
-                                Assert.Equal(Folder & ";", Window.Settings.ExclusionPaths)
+                                Assert.Equal(Folder & ";" & Folder & "-b;", Window.Settings.ExclusionPaths)
                             End Using
                         End Sub)
     End Sub
