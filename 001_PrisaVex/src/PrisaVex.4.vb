@@ -111,8 +111,10 @@ Partial Public Class PrisaVex
             For Each Valoare2 As String In ExclusionPaths
                 Try
                     If Valoare2.Trim.Length >= 3 Then
-                        ' Prefix match: an exclusion path also covers everything beneath it.
-                        If Path.ToUpper.Trim.StartsWith(Valoare2.ToUpper.Trim) Then Return True
+                        ' Prefix match ending at a separator: an exclusion path also covers
+                        ' everything beneath it, but not a sibling that only starts with its name.
+                        Dim Folder As String = Valoare2.ToUpper.Trim, Target As String = Path.ToUpper.Trim
+                        If Target.StartsWith(Folder) AndAlso (Target.Length = Folder.Length OrElse Folder.EndsWith("\") OrElse Target(Folder.Length) = "\"c) Then Return True
                     End If
                 Catch
                 End Try

@@ -107,6 +107,8 @@ Public Class EngineRuleTests
         Assert.True(Engine.CheckExceptions(1, "e:\evil.exe", "d:\work\sub\x.locky"))
         Assert.True(Engine.CheckExceptions(1, "e:\evil.exe", "C:\Users\a\AppData\Local\Temp\x.locky"))
         Assert.False(Engine.CheckExceptions(1, "e:\evil.exe", "d:\workers\x.locky"))
+        Assert.True(NewEngine("D:\Work;").CheckExceptions(1, "e:\evil.exe", "d:\work\x.locky"))
+        Assert.False(NewEngine("D:\Work;").CheckExceptions(1, "e:\evil.exe", "d:\workers\x.locky"))
         Assert.False(Engine.CheckExceptions(1, "c:\tools\backup.exe.bak", Nothing))
     End Sub
 
