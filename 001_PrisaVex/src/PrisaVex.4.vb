@@ -60,6 +60,15 @@ Partial Public Class PrisaVex
     ''' Returns True when the program or path is trusted. When nothing matches, the function
     ''' ends without a Return and yields the default False, which means deny.
     ''' </summary>
+    ''' <summary>
+    ''' True when Path is Folder or lies under it, ignoring case and surrounding spaces; a prefix
+    ''' counts only when it ends at a path separator.
+    ''' </summary>
+    Public Shared Function IsSubPath(Path As String, Folder As String) As Boolean
+        Dim P As String = Path.Trim.ToUpper, F As String = Folder.Trim.ToUpper
+        If Not P.StartsWith(F) Then Return False
+        Return P.Length = F.Length OrElse F.EndsWith("\") OrElse F.EndsWith("/") OrElse P(F.Length) = "\"c OrElse P(F.Length) = "/"c
+    End Function
     Public Function CheckExceptions(PID As Integer, App As String, Path As String) As Boolean
         If IsNothing(App) = False AndAlso App.Trim.Length > 3 Then
 
@@ -111,10 +120,9 @@ Partial Public Class PrisaVex
             For Each Valoare2 As String In ExclusionPaths
                 Try
                     If Valoare2.Trim.Length >= 3 Then
-                        ' Prefix match ending at a separator: an exclusion path also covers
-                        ' everything beneath it, but not a sibling that only starts with its name.
-                        Dim Folder As String = Valoare2.ToUpper.Trim, Target As String = Path.ToUpper.Trim
-                        If Target.StartsWith(Folder) AndAlso (Target.Length = Folder.Length OrElse Folder.EndsWith("\") OrElse Target(Folder.Length) = "\"c) Then Return True
+                        ' An exclusion path also covers everything beneath it, but not a sibling
+                        ' that only starts with its name.
+                        If IsSubPath(Path, Valoare2) Then Return True
                     End If
                 Catch
                 End Try

@@ -417,15 +417,6 @@ Partial Public Class Form1
         End If
         Return False
     End Function
-    ''' <summary>
-    ''' True when Path is Folder or lies under it, ignoring case and surrounding spaces; a prefix
-    ''' counts only when it ends at a path separator.
-    ''' </summary>
-    Function IsSubPath(Path As String, Folder As String) As Boolean
-        Dim P As String = Path.Trim.ToUpper, F As String = Folder.Trim.ToUpper
-        If Not P.StartsWith(F) Then Return False
-        Return P.Length = F.Length OrElse F.EndsWith("\") OrElse F.EndsWith("/") OrElse P(F.Length) = "\"c OrElse P(F.Length) = "/"c
-    End Function
     Function IsInWhiteApp(path As String) As Boolean
         Dim arr = Settings.ExclusionApps
         Dim array As New List(Of String)(arr.Split(";"c))
