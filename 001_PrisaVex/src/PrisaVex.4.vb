@@ -55,11 +55,6 @@ Partial Public Class PrisaVex
         Paused
     End Enum
 
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths
-    ''' <summary>
-    ''' Returns True when the program or path is trusted. When nothing matches, the function
-    ''' ends without a Return and yields the default False, which means deny.
-    ''' </summary>
     ''' <summary>
     ''' True when Path is Folder or lies under it, ignoring case and surrounding spaces; a prefix
     ''' counts only when it ends at a path separator.
@@ -69,6 +64,11 @@ Partial Public Class PrisaVex
         If Not P.StartsWith(F) Then Return False
         Return P.Length = F.Length OrElse F.EndsWith("\") OrElse F.EndsWith("/") OrElse P(F.Length) = "\"c OrElse P(F.Length) = "/"c
     End Function
+#Disable Warning BC42105 ' Function doesn't return a value on all code paths
+    ''' <summary>
+    ''' Returns True when the program or path is trusted. When nothing matches, the function
+    ''' ends without a Return and yields the default False, which means deny.
+    ''' </summary>
     Public Function CheckExceptions(PID As Integer, App As String, Path As String) As Boolean
         If IsNothing(App) = False AndAlso App.Trim.Length > 3 Then
 
