@@ -34,7 +34,7 @@ Partial Public Class PrisaVex
         Catch
         End Try
     End Sub
-    Public Sub KillExplorer(Optional ByVal A As Integer = 0)
+    Public Sub KillExplorer(Optional ByVal PolicyChange As Integer = 0)
         For Each Process In Diagnostics.Process.GetProcesses()
             Try
                 ' This matches any module name containing "explorer", in any case.
@@ -47,8 +47,8 @@ Partial Public Class PrisaVex
         RestoreExplorer()
 
         Try
-            ' Other values of A only restart the shell and write nothing.
-            Select Case A
+            ' Other values of PolicyChange only restart the shell and write nothing.
+            Select Case PolicyChange
                 Case 1
                     ' The leading "0" is the type prefix that Mesaj also puts before the text.
                     Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSG", "0Block execution policies have been successfully applied")
@@ -85,19 +85,19 @@ Partial Public Class PrisaVex
         End Try
         Return ""
     End Function
-    Public Function CreateSRP(ByVal Path As String, Optional CreatVaultReg As Boolean = False, Optional PathID As Integer = 0) As Boolean
+    Public Function CreateSRP(ByVal Path As String, Optional CreateVaultRecord As Boolean = False, Optional PathID As Integer = 0) As Boolean
         If Path.Trim = "" Then Return False
 
-        Dim X As String = CheckifExistsSRP(Path, PathID)
+        Dim RuleName As String = CheckifExistsSRP(Path, PathID)
         ' An existing rule gives False, so a path never gets a second rule at the same level.
-        If X <> "" Then Return False
+        If RuleName <> "" Then Return False
         Try
             Dim newGuid As Guid = System.Guid.NewGuid()
             Dim nKey As String = "{" & newGuid.ToString() & "}"
 
             ' ExpandString lets Windows expand environment variables written in the path.
             Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\" & PathID & "\Paths\" & nKey, "ItemData", Path, Microsoft.Win32.RegistryValueKind.ExpandString)
-            If CreatVaultReg Then
+            If CreateVaultRecord Then
                 ' The vault entry uses the same GUID name as the rule, so the rule and its record
                 ' can be matched.
                 Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia\Vault", nKey, Encrypt("SRP|" & Now.Ticks & "|" & Path))
@@ -109,11 +109,11 @@ Partial Public Class PrisaVex
     End Function
     Public Function DeleteSRP(ByVal Path As String, Optional ByVal PathID As Integer = 0) As Boolean
         ' Only the first matching rule is removed.
-        Dim X As String = CheckifExistsSRP(Path, PathID)
-        If X <> "" Then
+        Dim RuleName As String = CheckifExistsSRP(Path, PathID)
+        If RuleName <> "" Then
             Try
                 Dim adKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine
-                adKey.DeleteSubKeyTree("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\" & PathID & "\Paths\" & X, True)
+                adKey.DeleteSubKeyTree("SOFTWARE\Policies\Microsoft\Windows\safer\codeidentifiers\" & PathID & "\Paths\" & RuleName, True)
                 Return True
             Catch ex As Exception
             End Try
@@ -202,55 +202,55 @@ Partial Public Class PrisaVex
 
     ''' <summary>
     ''' InitSpeedL and InitSpeedS must build both arrays first. The patterns are stored lowercased,
-    ''' so the ordinal compares below ignore case once A is lowercased.
+    ''' so the ordinal compares below ignore case once Path is lowercased.
     ''' </summary>
-    Public Function MakeCondition(A As String, Optional C As Boolean = False) As Boolean
+    Public Function MakeCondition(Path As String, Optional IsCreation As Boolean = False) As Boolean
         On Error Resume Next
-        A = A.ToLower.Trim
+        Path = Path.ToLower.Trim
 
-        If A.EndsWith(".min.css") Then Return False
+        If Path.EndsWith(".min.css") Then Return False
         ' The question mark matches the single leading character of the recycle bin folder name.
-        If A Like "*\?recycle.bin\*" Then Return False
-        If A.EndsWith("download.error") Then Return False
+        If Path Like "*\?recycle.bin\*" Then Return False
+        If Path.EndsWith("download.error") Then Return False
 
         For i = 0 To _readyLPaths.Length - 1
             Dim pp = _readyLPaths(i)
             Select Case pp.Mode
                 Case PathPattern.MatchMode.Equal
-                    If String.Equals(A, pp.Text, StringComparison.Ordinal) Then Return True
+                    If String.Equals(Path, pp.Text, StringComparison.Ordinal) Then Return True
                 Case PathPattern.MatchMode.StartWith
-                    If A.StartsWith(pp.Text, StringComparison.Ordinal) Then Return True
+                    If Path.StartsWith(pp.Text, StringComparison.Ordinal) Then Return True
                 Case PathPattern.MatchMode.EndWith
-                    If A.EndsWith(pp.Text, StringComparison.Ordinal) Then Return True
+                    If Path.EndsWith(pp.Text, StringComparison.Ordinal) Then Return True
                 Case PathPattern.MatchMode.Contain
-                    If A.IndexOf(pp.Text, StringComparison.Ordinal) >= 0 Then Return True
+                    If Path.IndexOf(pp.Text, StringComparison.Ordinal) >= 0 Then Return True
                 Case PathPattern.MatchMode.Wildcard
-                    If A Like pp.Text Then Return True
+                    If Path Like pp.Text Then Return True
             End Select
         Next
 
         '' dacă e Process, tratăm și ProcessPaths
-        If C Then
+        If IsCreation Then
             For i = 0 To _readySPaths.Length - 1
                 Dim pp = _readySPaths(i)
                 Select Case pp.Mode
                     Case PathPattern.MatchMode.Equal
-                        If String.Equals(A, pp.Text, StringComparison.Ordinal) Then Return True
+                        If String.Equals(Path, pp.Text, StringComparison.Ordinal) Then Return True
                     Case PathPattern.MatchMode.StartWith
-                        If A.StartsWith(pp.Text, StringComparison.Ordinal) Then Return True
+                        If Path.StartsWith(pp.Text, StringComparison.Ordinal) Then Return True
                     Case PathPattern.MatchMode.EndWith
-                        If A.EndsWith(pp.Text, StringComparison.Ordinal) Then Return True
+                        If Path.EndsWith(pp.Text, StringComparison.Ordinal) Then Return True
                     Case PathPattern.MatchMode.Contain
-                        If A.IndexOf(pp.Text, StringComparison.Ordinal) >= 0 Then Return True
+                        If Path.IndexOf(pp.Text, StringComparison.Ordinal) >= 0 Then Return True
                     Case PathPattern.MatchMode.Wildcard
-                        If A Like pp.Text Then Return True
+                        If Path Like pp.Text Then Return True
                 End Select
             Next
         End If
 
         Return False
     End Function
-    Public Function OMR(ByVal Path As String, ByVal OldPath As String) As Boolean
+    Public Function IsSuspiciousRename(ByVal Path As String, ByVal OldPath As String) As Boolean
         Try
             Dim dirInfo As System.IO.DirectoryInfo = New System.IO.DirectoryInfo(Path)
             ' Renamed folders are never flagged or counted.
@@ -269,7 +269,7 @@ Partial Public Class PrisaVex
                 Dim Ename As String
                 Ename = Fname
                 Try
-                    If Ename.Contains("\") = True Then
+                    If Ename.Contains("\") Then
                         Ename = Fname.Substring(Fname.LastIndexOf("\") + 1)
                     End If
                 Catch
@@ -337,7 +337,7 @@ Partial Public Class PrisaVex
         End Try
         Return False
     End Function
-    Public Function OMC(ByVal Filename As String) As Boolean
+    Public Function IsSuspiciousCreation(ByVal Filename As String) As Boolean
         Try
             Dim Fname As String
             Fname = Filename.ToLower.Trim
@@ -345,7 +345,7 @@ Partial Public Class PrisaVex
             If dirInfo.Exists Then Return False
             If Fname Like "*\?recycle.bin\*" Then Return False
             ' Log, temp and backup files, and names with "+++", are never flagged on creation.
-            If Fname.Contains("\logs\") OrElse Fname.Contains("\temp") OrElse Fname.Contains("backup") OrElse Fname.EndsWith(".log") OrElse Fname.EndsWith("tmp") OrElse Fname.EndsWith("bak") OrElse Fname.Contains("+++") = True Then
+            If Fname.Contains("\logs\") OrElse Fname.Contains("\temp") OrElse Fname.Contains("backup") OrElse Fname.EndsWith(".log") OrElse Fname.EndsWith("tmp") OrElse Fname.EndsWith("bak") OrElse Fname.Contains("+++") Then
                 Return False
             Else
 
@@ -355,7 +355,7 @@ Partial Public Class PrisaVex
                 Dim Ename As String
                 Ename = Fname
                 Try
-                    If Fname.Contains("\") = True Then
+                    If Fname.Contains("\") Then
                         Ename = Fname.Substring(Fname.LastIndexOf("\") + 1)
                     End If
                 Catch
@@ -456,7 +456,7 @@ Partial Public Class PrisaVex
 
         Dim keyBytes As Byte()
         ' 256 / 8 = 32 key bytes. The vector is 16 ASCII bytes, one AES block.
-        keyBytes = password1.GetBytes(CInt(KeySize / 8))
+        keyBytes = password1.GetBytes(KeySize \ 8)
 
         Dim symmetricKey As New System.Security.Cryptography.RijndaelManaged()
         symmetricKey.Mode = System.Security.Cryptography.CipherMode.CBC

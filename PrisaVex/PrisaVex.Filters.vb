@@ -135,19 +135,19 @@ Partial Public Class PrisaVex
         Try
             ' Existing files and folders pass, so only the creation of new items is checked.
             If System.IO.File.Exists(FileName) OrElse System.IO.Directory.Exists(FileName) Then Exit Try
-            Dim OG As String = GetOrig(Sender)
-            If OG.Trim.ToLower Like (MYPath & "\ixlalia*.exe") Then Exit Try
-            Dim PPP As Integer
+            Dim Originator As String = GetOrig(Sender)
+            If Originator.Trim.ToLower Like (MYPath & "\ixlalia*.exe") Then Exit Try
+            Dim OriginatorPid As Integer
             ' If the originator cannot be resolved, 0 is passed on as the process id.
-            If Not Sender.GetOriginatorProcessId(PPP) Then PPP = 0
-            If Not CheckExceptions(PPP, OG, FileName) Then
+            If Not Sender.GetOriginatorProcessId(OriginatorPid) Then OriginatorPid = 0
+            If Not CheckExceptions(OriginatorPid, Originator, FileName) Then
                 ProcessRequest = False
                 If FileName.ToLower Like "*\___ixlalia_trap_folder\*" Then
-                    Quarantine(PPP, FileName, OG, 2, "", "")
+                    Quarantine(OriginatorPid, FileName, Originator, 2, "", "")
                     Return
-                ElseIf OMC(FileName.ToLower) Then
+                ElseIf IsSuspiciousCreation(FileName.ToLower) Then
                     Try
-                        Quarantine(PPP, FileName, OG, 5, "", "")
+                        Quarantine(OriginatorPid, FileName, Originator, 5, "", "")
                     Catch
                     End Try
                     Return
@@ -161,10 +161,9 @@ Partial Public Class PrisaVex
             End If
         Catch
         End Try
-10:
         ' Reached by every path that does not return: existing targets, the service's own
         ' executable, any exception, and untrusted requests that match neither the trap folder
-        ' nor OMC. Denial therefore only sticks after a quarantine.
+        ' nor IsSuspiciousCreation. Denial therefore only sticks after a quarantine.
         ProcessRequest = True
     End Sub
 
@@ -178,19 +177,19 @@ Partial Public Class PrisaVex
                 Case Else
                     Exit Try
             End Select
-            Dim OG As String = GetOrig(Sender)
-            If OG.Trim.ToLower Like (MYPath & "\ixlalia*.exe") Then Exit Try
-            Dim PPP As Integer = 0
-            If Not Sender.GetOriginatorProcessId(PPP) Then PPP = 0
-            If Not CheckExceptions(PPP, OG, FileName) Then
+            Dim Originator As String = GetOrig(Sender)
+            If Originator.Trim.ToLower Like (MYPath & "\ixlalia*.exe") Then Exit Try
+            Dim OriginatorPid As Integer = 0
+            If Not Sender.GetOriginatorProcessId(OriginatorPid) Then OriginatorPid = 0
+            If Not CheckExceptions(OriginatorPid, Originator, FileName) Then
                 ProcessRequest = False
                 If FileName.ToLower Like "*\___ixlalia_trap_folder\*" Then
-                    Quarantine(PPP, FileName, OG, 2, "", "")
+                    Quarantine(OriginatorPid, FileName, Originator, 2, "", "")
                     Return
-                ElseIf OMC(FileName.ToLower) Then
+                ElseIf IsSuspiciousCreation(FileName.ToLower) Then
                     ' Unlike the create handler, an exception here reaches the outer Catch,
                     ' which lets the request through.
-                    Quarantine(PPP, FileName, OG, 5, "", "")
+                    Quarantine(OriginatorPid, FileName, Originator, 5, "", "")
                     Return
                 End If
             Else
@@ -200,9 +199,8 @@ Partial Public Class PrisaVex
             End If
         Catch
         End Try
-10:
-        ' Same fall-through as the create handler: only trap-folder or OMC matches keep the
-        ' request denied.
+        ' Same fall-through as the create handler: only trap-folder or IsSuspiciousCreation
+        ' matches keep the request denied.
         ProcessRequest = True
     End Sub
 
@@ -376,18 +374,18 @@ Partial Public Class PrisaVex
             .UseShellExecute = False
             }
             Proces1.Start()
-            Dim GHR As StreamReader = Proces1.StandardOutput
-            Dim GHT As StreamWriter = Proces1.StandardInput
-            GHT.WriteLine(Comanda)
+            Dim OutputReader As StreamReader = Proces1.StandardOutput
+            Dim InputWriter As StreamWriter = Proces1.StandardInput
+            InputWriter.WriteLine(Comanda)
             ' Sending exit makes cmd end after the command, so the output stream closes and
             ' ReadToEnd can return.
-            GHT.WriteLine("exit" & vbCr)
+            InputWriter.WriteLine("exit" & vbCr)
             ' Waits at most 3 seconds. ReadToEnd below still blocks until cmd closes its
             ' output.
             Proces1.WaitForExit(3000)
-            Rezultat = GHR.ReadToEnd()
-            GHT.Close()
-            GHR.Close()
+            Rezultat = OutputReader.ReadToEnd()
+            InputWriter.Close()
+            OutputReader.Close()
             Proces1.Dispose()
         Catch ex As Exception
             ' Callers cannot tell this from a command that printed exactly ERROR.

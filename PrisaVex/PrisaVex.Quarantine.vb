@@ -15,7 +15,7 @@ Imports Heuristics
 Partial Public Class PrisaVex
     Inherits System.ServiceProcess.ServiceBase
     Dim LastTextS As String
-    Public Sub AsyncQ(pid As Integer, HF As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
+    Public Sub AsyncQ(pid As Integer, FileName As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
         Try
             ' Without a process id and image path there is nothing to kill or quarantine, so
             ' nothing is reported.
@@ -23,17 +23,17 @@ Partial Public Class PrisaVex
             Dim mText As String = ""
             Select Case Tip
                 Case 0
-                    mText = "Heuristic engine detected suspicious file creation """ + HF + """ done by process """ + Proc + """" + AText + "." + vbCrLf
-                    If IO.File.Exists(HF) Then
+                    mText = "Heuristic engine detected suspicious file creation """ + FileName + """ done by process """ + Proc + """" + AText + "." + vbCrLf
+                    If IO.File.Exists(FileName) Then
                         Try
-                            File.Delete(HF)
+                            File.Delete(FileName)
                             ' The "Actions taken:" header is added once, before the first action
                             ' line. The later Like checks also keep the same action from being
                             ' listed twice.
                             If Not mText Like "*Actions taken: *" Then
                                 mText += "Actions taken: " + vbCrLf
                             End If
-                            mText += vbTab + "- file """ + HF + """ was deleted." + vbCrLf
+                            mText += vbTab + "- file """ + FileName + """ was deleted." + vbCrLf
                         Catch : End Try
                     End If
                 Case 1
@@ -42,12 +42,12 @@ Partial Public Class PrisaVex
                 Case 2
                     mText = "Heuristic engine detected suspicious activity on trap folders done by process """ + Proc + """." + vbCrLf
                 Case 3
-                    mText = "Heuristic engine detected suspicious activity on file """ + HF + """ done by process """ + Proc + """." + vbCrLf
+                    mText = "Heuristic engine detected suspicious activity on file """ + FileName + """ done by process """ + Proc + """." + vbCrLf
                 Case 4
                     mText = "Scanning engine detected suspicious file rename attempted by process """ + Proc + """" + AText + "." + vbCrLf
                     mText += "IxlaLia blocked this attempt" + vbCrLf
                 Case 5
-                    mText = "Scanning engine detected suspicious file creation """ + HF + """ attempted by process """ + Proc + """" + AText + "." + vbCrLf
+                    mText = "Scanning engine detected suspicious file creation """ + FileName + """ attempted by process """ + Proc + """" + AText + "." + vbCrLf
                     mText += "IxlaLia blocked this attempt" + vbCrLf
             End Select
             Dim P As Process = Nothing
@@ -85,17 +85,17 @@ Partial Public Class PrisaVex
                                 End Try
                             Next
                             ' Process.Kill returns before the process has fully ended, so this
-                            ' short pause gives the killed processes time to go before Q copies
-                            ' and deletes the file.
+                            ' short pause gives the killed processes time to go before
+                            ' QuarantineFile copies and deletes the file.
                             Thread.Sleep(100)
                         Catch ex2 As ThreadAbortException
                             Exit Sub
                         Catch
                         End Try
-                        ' Q returns 1 when the file went to the vault and 2 when it stays on disk
-                        ' but was locked. It returns 3 when nothing was done, and that adds no
-                        ' line to the report.
-                        Select Case Q(Proc, Tip)
+                        ' QuarantineFile returns 1 when the file went to the vault and 2 when it
+                        ' stays on disk but was locked. It returns 3 when nothing was done, and
+                        ' that adds no line to the report.
+                        Select Case QuarantineFile(Proc, Tip)
                             Case 1
                                 If Not mText Like "*Actions taken: *" Then
                                     mText += "Actions taken: " + vbCrLf
@@ -114,7 +114,6 @@ Partial Public Class PrisaVex
                 End If
             End Try
             Do
-10:
                 ' A local declared inside a loop without an initializer keeps its value between
                 ' passes in VB, so run counts 1, 2, 3... across the parent walk rather than
                 ' restarting at 1.
@@ -123,7 +122,7 @@ Partial Public Class PrisaVex
                 Dim MainFile As String
                 Try
                     MainFile = GetMainModuleFileName(P, 1024) ' get full path
-                    If MainFile Is Nothing OrElse MainFile.ToString.Trim = "" Then
+                    If MainFile Is Nothing OrElse MainFile.Trim = "" Then
                         MainFile = P.MainModule.FileName
                     End If
                 Catch ex As ThreadAbortException
@@ -136,8 +135,7 @@ Partial Public Class PrisaVex
                     Catch ex3 As Exception
                     End Try
                 End Try
-                Dim args As New List(Of String) ' get all the files used as argument when running process
-                args = GetArgFiles(pid)
+                Dim args As List(Of String) = GetArgFiles(pid) ' get all the files used as argument when running process
                 Try
                     For Each arg As String In P.StartInfo.Arguments
                         Try
@@ -205,8 +203,8 @@ Partial Public Class PrisaVex
                         ' bottom of the loop then makes that pass the last one.
                         ParentPID = 0
                     End If
-                    ' An unsigned main executable is killed and sent to Q whether or not it had
-                    ' file arguments.
+                    ' An unsigned main executable is killed and sent to QuarantineFile whether or
+                    ' not it had file arguments.
                     If Not isSignedMain Then
                         If CheckExceptions(0, MainFile, Nothing) = False Then
                             Try
@@ -221,7 +219,7 @@ Partial Public Class PrisaVex
                                 Exit Sub
                             Catch
                             End Try
-                            Select Case Q(MainFile, Tip)
+                            Select Case QuarantineFile(MainFile, Tip)
                                 Case 1
                                     If Not mText Like "*Actions taken: *" Then
                                         mText += "Actions taken: " + vbCrLf
@@ -242,14 +240,15 @@ Partial Public Class PrisaVex
                     End If
                     For Each Fil In args
                         Try
-                            ' Files inside the trap folder are skipped and are never sent to Q.
+                            ' Files inside the trap folder are skipped and are never sent to
+                            ' QuarantineFile.
                             If Fil.ToLower Like "*\___ixlalia_trap_folder\*" Then Continue For
                             ' The main executable was already handled above, so it is skipped
                             ' here.
                             If Fil.Trim.ToLower = MainFile.Trim.ToLower Then Continue For
                             If CheckExceptions(0, Fil, Nothing) = False Then
                                 If Not IsSigned(Fil) Then
-                                    Select Case Q(Fil, Tip)
+                                    Select Case QuarantineFile(Fil, Tip)
                                         Case 1
                                             If Not mText Like "*Actions taken: *" Then
                                                 mText += "Actions taken: " + vbCrLf
@@ -315,13 +314,13 @@ Partial Public Class PrisaVex
         Catch
         End Try
     End Sub
-    Public Sub Quarantine(pid As Integer, HF As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
+    Public Sub Quarantine(pid As Integer, FileName As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
         Try
             ' The outer thread lets the caller return at once, while it watches the worker. AsyncQ
             ' is aborted if it is still running after 300 seconds.
             Dim T As New Thread(Sub()
                                     Dim t2 As New Thread(Sub()
-                                                             AsyncQ(pid, HF, Proc, Tip, AText, log)
+                                                             AsyncQ(pid, FileName, Proc, Tip, AText, log)
                                                          End Sub)
                                     t2.Start()
                                     Dim now2 As Date = Now
@@ -345,9 +344,9 @@ Partial Public Class PrisaVex
     ''' Unlike Quarantine, this waits on the calling thread, so the call can block for up to 300
     ''' seconds.
     ''' </summary>
-    Public Sub Qhelper(pid As Integer, HF As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
+    Public Sub Qhelper(pid As Integer, FileName As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
         Dim t2 As New Thread(Sub()
-                                 AsyncQ(pid, HF, Proc, Tip, AText, log)
+                                 AsyncQ(pid, FileName, Proc, Tip, AText, log)
                              End Sub)
         t2.Start()
         Dim now2 As Date = Now
@@ -363,56 +362,56 @@ Partial Public Class PrisaVex
         Catch
         End Try
     End Sub
-    Public Function Q(ByVal E As String, Tip As Integer) As Integer
-        Dim VD As String = IO.Path.Combine(GetAppDirectory, "Vault")
+    Public Function QuarantineFile(ByVal FilePath As String, Tip As Integer) As Integer
+        Dim VaultFolder As String = IO.Path.Combine(GetAppDirectory, "Vault")
         Try
-            IO.Directory.CreateDirectory(VD)
+            IO.Directory.CreateDirectory(VaultFolder)
         Catch
         End Try
         ' Each quarantined copy gets a braced GUID as its vault file name and registry value name.
         ' The value holds the encrypted "path|ticks", which ties the copy back to its source.
-        Dim VU As String = "{" + Guid.NewGuid().ToString() + "}"
-        Dim DT As String = IO.Path.Combine(VD, VU)
-        Dim FileCop As Boolean = False
+        Dim VaultName As String = "{" + Guid.NewGuid().ToString() + "}"
+        Dim VaultCopy As String = IO.Path.Combine(VaultFolder, VaultName)
+        Dim Copied As Boolean = False
         Try
-            If File.Exists(DT) Then
-                File.Delete(DT)
+            If File.Exists(VaultCopy) Then
+                File.Delete(VaultCopy)
             End If
         Catch
         End Try
         Try
-            If File.Exists(E) Then
-                File.Copy(E, DT, True)
-                FileCop = File.Exists(DT)
+            If File.Exists(FilePath) Then
+                File.Copy(FilePath, VaultCopy, True)
+                Copied = File.Exists(VaultCopy)
             End If
         Catch
-            FileCop = False
+            Copied = False
         End Try
         ' The original is deleted only after the copy is confirmed to exist in the vault, so a
         ' failed copy never loses the file.
-        If FileCop Then
+        If Copied Then
             Try
-                File.Delete(E)
+                File.Delete(FilePath)
             Catch
             End Try
         End If
         ' The file is still present, either because the delete failed or because no copy was made.
         ' CreateSRP is tried first, then Lock, and the vault record is written only if a copy
         ' exists.
-        If File.Exists(E) Then
-            If CreateSRP(E, True, 0) Then
+        If File.Exists(FilePath) Then
+            If CreateSRP(FilePath, True, 0) Then
                 KillExplorer(0)
                 ' Every path that returns 1 or 2 also sets MSGV to "0".
                 Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "0")
                 Return 2
             Else
-                If Lock(E) Then
+                If Lock(FilePath) Then
                     Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "0")
                     Return 2
                 Else
-                    If FileCop Then
+                    If Copied Then
                         Try
-                            Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia\Vault", VU, Encrypt(E & "|" & Now.Ticks))
+                            Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia\Vault", VaultName, Encrypt(FilePath & "|" & Now.Ticks))
                             Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\IxlaLia", "MSGV", "0")
                             Return 1
                         Catch
@@ -422,20 +421,20 @@ Partial Public Class PrisaVex
             End If
             Return 3
         Else
-            If FileCop Then
-                Dim TRegK = "SOFTWARE\IxlaLia\Vault"
+            If Copied Then
+                Dim VaultKeyPath = "SOFTWARE\IxlaLia\Vault"
                 Try
-                    Using TKey As RegistryKey = Registry.LocalMachine.CreateSubKey(TRegK)
+                    Using VaultKey As RegistryKey = Registry.LocalMachine.CreateSubKey(VaultKeyPath)
                         ' If an entry already starts with this path plus "|", no second record is
                         ' added for the same file: the new copy replaces that entry's copy, the
                         ' entry takes the new time and the code jumps to label 20.
-                        For Each Tv In TKey.GetValueNames
+                        For Each ValueName In VaultKey.GetValueNames
                             Try
-                                Dim TA As String = Decrypt(TKey.GetValue(Tv))
-                                If TA.StartsWith(E + "|") Then
-                                    File.Copy(DT, IO.Path.Combine(VD, Tv), True)
-                                    File.Delete(DT)
-                                    TKey.SetValue(Tv, Encrypt(E & "|" & Now.Ticks))
+                                Dim Record As String = Decrypt(VaultKey.GetValue(ValueName))
+                                If Record.StartsWith(FilePath + "|") Then
+                                    File.Copy(VaultCopy, IO.Path.Combine(VaultFolder, ValueName), True)
+                                    File.Delete(VaultCopy)
+                                    VaultKey.SetValue(ValueName, Encrypt(FilePath & "|" & Now.Ticks))
                                     GoTo 20
                                 End If
                             Catch
@@ -445,7 +444,7 @@ Partial Public Class PrisaVex
                 Catch
                 End Try
                 Try
-                    Registry.SetValue("HKEY_LOCAL_MACHINE\" & TRegK, VU, Encrypt(E & "|" & Now.Ticks))
+                    Registry.SetValue("HKEY_LOCAL_MACHINE\" & VaultKeyPath, VaultName, Encrypt(FilePath & "|" & Now.Ticks))
                 Catch
                 End Try
 20:

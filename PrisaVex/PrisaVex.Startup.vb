@@ -140,17 +140,17 @@ Partial Public Class PrisaVex
     Private Sub CBFSFltRenameOrMoveFileC(Sender As Object, FileName As String, NewFileName As String, ByRef ProcessRequest As Boolean)
         ProcessRequest = True
         Try
-            Dim OG As String = GetOrig(Sender)
-            Dim PPP As Integer
-            If Not Sender.GetOriginatorProcessId(PPP) Then PPP = 0
-            If CheckExceptions(PPP, OG, NewFileName) Then Exit Sub
-            If OMR(NewFileName.ToLower, FileName.ToLower) Then
+            Dim Originator As String = GetOrig(Sender)
+            Dim OriginatorPid As Integer
+            If Not Sender.GetOriginatorProcessId(OriginatorPid) Then OriginatorPid = 0
+            If CheckExceptions(OriginatorPid, Originator, NewFileName) Then Exit Sub
+            If IsSuspiciousRename(NewFileName.ToLower, FileName.ToLower) Then
                 ProcessRequest = False
-                Quarantine(PPP, NewFileName, OG, 4, " from """ & FileName & """ to """ & NewFileName & """")
+                Quarantine(OriginatorPid, NewFileName, Originator, 4, " from """ & FileName & """ to """ & NewFileName & """")
             Else
-                rPID = PPP
+                rPID = OriginatorPid
                 rFile = NewFileName
-                rOrig = OG
+                rOrig = Originator
             End If
         Catch
         End Try
@@ -159,10 +159,10 @@ Partial Public Class PrisaVex
     Private Sub CBFSFltCloseFileN(Sender As Object, FileName As String)
         Try
             If Not Settings.UseHeuristics Then Exit Sub
-            Dim OG As String = GetOrig(Sender)
-            Dim PPP As Integer
-            If Not Sender.GetOriginatorProcessId(PPP) Then PPP = 0
-            If Not CheckExceptions(PPP, OG, FileName) Then QueueRansomNoteCheck(PPP, FileName, OG)
+            Dim Originator As String = GetOrig(Sender)
+            Dim OriginatorPid As Integer
+            If Not Sender.GetOriginatorProcessId(OriginatorPid) Then OriginatorPid = 0
+            If Not CheckExceptions(OriginatorPid, Originator, FileName) Then QueueRansomNoteCheck(OriginatorPid, FileName, Originator)
         Catch
         End Try
     End Sub

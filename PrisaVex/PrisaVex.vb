@@ -85,15 +85,15 @@ Partial Public Class PrisaVex
         End Try
     End Sub
 
-    Sub TrapFolder(X As String)
+    Sub TrapFolder(Folder As String)
         Try
-            StergeX(X & "___IxlaLia_Trap_Folder")
-            If Not System.IO.Directory.Exists(X & "___IxlaLia_Trap_Folder") Then
-                IO.Directory.CreateDirectory(X & "___IxlaLia_Trap_Folder")
+            StergeX(Folder & "___IxlaLia_Trap_Folder")
+            If Not System.IO.Directory.Exists(Folder & "___IxlaLia_Trap_Folder") Then
+                IO.Directory.CreateDirectory(Folder & "___IxlaLia_Trap_Folder")
 
             End If
             Try
-                Dim dinfo As New DirectoryInfo(X & "___IxlaLia_Trap_Folder")
+                Dim dinfo As New DirectoryInfo(Folder & "___IxlaLia_Trap_Folder")
                 dinfo.Attributes = FileAttributes.Hidden
             Catch : End Try
             Try
@@ -103,17 +103,15 @@ Partial Public Class PrisaVex
                     Using gr_dest As Graphics = Graphics.FromImage(myBitmap)
 
                         ' Draw image1 at (0, 0) on gr_dest.
-                        Dim x1 As Integer = 0
-                        Dim y1 As Integer = 0
-                        gr_dest.DrawImage(My.Resources.Idummy, New Point(x1, y1))
+                        gr_dest.DrawImage(My.Resources.Idummy, New Point(0, 0))
                     End Using
 
-                    myBitmap.Save(X & "___IxlaLia_Trap_Folder\dummy.bmp", Imaging.ImageFormat.Bmp)
+                    myBitmap.Save(Folder & "___IxlaLia_Trap_Folder\dummy.bmp", Imaging.ImageFormat.Bmp)
                 End Using
             Catch ex As Exception
             End Try
             Try
-                Using sr As StreamWriter = File.CreateText(X & "___IxlaLia_Trap_Folder\dummy.txt")
+                Using sr As StreamWriter = File.CreateText(Folder & "___IxlaLia_Trap_Folder\dummy.txt")
                     sr.WriteLine("Please DO NOT edit, save or delete this file as this might result in a false positive ransomware activity!")
                     sr.Close()
                 End Using
@@ -122,8 +120,7 @@ Partial Public Class PrisaVex
             End Try
             Try
                 Try
-                    Dim bytes() As Byte = My.Resources.Wdummy
-                    File.WriteAllBytes(X & "___IxlaLia_Trap_Folder\dummy.docx", bytes)
+                    File.WriteAllBytes(Folder & "___IxlaLia_Trap_Folder\dummy.docx", My.Resources.Wdummy)
                 Catch
                 End Try
             Catch ex As Exception
@@ -131,18 +128,18 @@ Partial Public Class PrisaVex
             End Try
             Try
 
-                Dim fs As New FileSystemWatcher
-                FWatchers.Add(fs)
-                FWatchers(FWatchers.Count - 1).Path = X & "___IxlaLia_Trap_Folder"
-                FWatchers(FWatchers.Count - 1).IncludeSubdirectories = True
-                AddHandler FWatchers(FWatchers.Count - 1).Deleted, Sub()
-                                                                       ResetTrapsDelayer()
-                                                                   End Sub
-                AddHandler FWatchers(FWatchers.Count - 1).Error, Sub()
-                                                                     ResetTrapsDelayer()
-                                                                 End Sub
+                Dim Watcher As New FileSystemWatcher
+                FWatchers.Add(Watcher)
+                Watcher.Path = Folder & "___IxlaLia_Trap_Folder"
+                Watcher.IncludeSubdirectories = True
+                AddHandler Watcher.Deleted, Sub()
+                                                ResetTrapsDelayer()
+                                            End Sub
+                AddHandler Watcher.Error, Sub()
+                                              ResetTrapsDelayer()
+                                          End Sub
 
-                FWatchers(FWatchers.Count - 1).EnableRaisingEvents = False
+                Watcher.EnableRaisingEvents = False
             Catch
             End Try
 
@@ -285,7 +282,7 @@ Partial Public Class PrisaVex
             End If
         Catch : End Try
 
-        KillFSOs()
+        DetachFilters()
         Try
             mFilter.DetachFilterEx(True)
         Catch
@@ -303,7 +300,7 @@ Partial Public Class PrisaVex
         Catch
         End Try
     End Sub
-    Sub KillFSOs()
+    Sub DetachFilters()
         Try
             mFilter.DetachFilter()
 
@@ -333,10 +330,9 @@ Partial Public Class PrisaVex
         End Try
         Try
             Dim mSettings = Settings.DisabledFilters
-            Dim Exceptions As New List(Of String)(mSettings.Split(CChar(";")))
+            Dim Exceptions As New List(Of String)(mSettings.Split(";"c))
             For Each PathX In Exceptions
 Restart:
-10:
                 For i As Integer = 0 To LikePaths.Count - 1
                     If PathX = LikePaths(i) Then
                         LikePaths.RemoveAt(i)
@@ -361,10 +357,9 @@ Restart:
         End Try
         Try
             Dim mSettings = Settings.DisabledFilters
-            Dim Exceptions As New List(Of String)(mSettings.Split(CChar(";")))
+            Dim Exceptions As New List(Of String)(mSettings.Split(";"c))
             For Each PathX In Exceptions
 Restart:
-10:
                 For i As Integer = 0 To StandardPaths.Count - 1
                     If PathX = StandardPaths(i) Then
                         StandardPaths.RemoveAt(i)

@@ -113,35 +113,35 @@ Public Class EngineRuleTests
     End Sub
 
     <Fact>
-    Public Sub OmcNeverFlagsLogTempBackupOrPlusNames()
+    Public Sub SuspiciousCreationsNeverFlagsLogTempBackupOrPlusNames()
         Dim Engine As PrisaVex.PrisaVex = NewEngine()
-        Assert.True(Engine.OMC("c:\docs\a.doc.wncry"))
-        Assert.True(Engine.OMC("c:\docs\a.doc.locky"))
+        Assert.True(Engine.IsSuspiciousCreation("c:\docs\a.doc.wncry"))
+        Assert.True(Engine.IsSuspiciousCreation("c:\docs\a.doc.locky"))
         For Each Name As String In {"c:\logs\a.wncry", "c:\temp\a.wncry", "c:\backup\a.wncry", "c:\a.wncry.log", "c:\a.wncry.tmp", "c:\a.wncry.bak", "c:\a+++.wncry", "c:\$recycle.bin\a.wncry"}
-            Assert.False(Engine.OMC(Name), Name)
+            Assert.False(Engine.IsSuspiciousCreation(Name), Name)
         Next
     End Sub
 
     <Fact>
-    Public Sub OmrFlagsLikePatternsAndCountsRenamesInOneFolder()
+    Public Sub SuspiciousRenamesFlagLikePatternsAndCountsRenamesInOneFolder()
         Dim Engine As PrisaVex.PrisaVex = NewEngine()
-        Assert.True(Engine.OMR("c:\docs\a.doc.locky", "c:\docs\a.doc"))
-        Assert.False(Engine.OMR("c:\temp\x\a0.enc", "c:\temp\x\a0.doc"))
+        Assert.True(Engine.IsSuspiciousRename("c:\docs\a.doc.locky", "c:\docs\a.doc"))
+        Assert.False(Engine.IsSuspiciousRename("c:\temp\x\a0.enc", "c:\temp\x\a0.doc"))
         Assert.Equal(0, Engine.Renames)
         For i As Integer = 1 To 6
-            Assert.False(Engine.OMR("c:\temp\x\a" & i & ".enc", "c:\temp\x\a" & i & ".doc"))
+            Assert.False(Engine.IsSuspiciousRename("c:\temp\x\a" & i & ".enc", "c:\temp\x\a" & i & ".doc"))
         Next
         Assert.Equal(6, Engine.Renames)
         Assert.Contains("from ""c:\temp\x\a6.doc"" to ""c:\temp\x\a6.enc""", Engine.RenamesLog)
         ' A move to another folder, a name without extension and a rename without markers reset the count.
-        Assert.False(Engine.OMR("c:\temp\y\a7.enc", "c:\temp\x\a7.doc"))
+        Assert.False(Engine.IsSuspiciousRename("c:\temp\y\a7.enc", "c:\temp\x\a7.doc"))
         Assert.Equal(0, Engine.Renames)
         Engine.Renames = 3
-        Assert.False(Engine.OMR("c:\docs\a8.enc", "c:\docs\a8.doc"))
+        Assert.False(Engine.IsSuspiciousRename("c:\docs\a8.enc", "c:\docs\a8.doc"))
         Assert.Equal(0, Engine.Renames)
         Engine.Settings = New PrisaVex.PrisaVex.SettingsStruct With {.UseHeuristics = False}
         Engine.Renames = 3
-        Assert.False(Engine.OMR("c:\temp\x\a9.enc", "c:\temp\x\a9.doc"))
+        Assert.False(Engine.IsSuspiciousRename("c:\temp\x\a9.enc", "c:\temp\x\a9.doc"))
         Assert.Equal(3, Engine.Renames)
     End Sub
 End Class
@@ -207,11 +207,11 @@ Public Class EngineQuarantineTests
     End Function
 
     <Fact>
-    Public Sub QMovesAFileIntoTheVaultOrReportsNothingDone()
+    Public Sub QuarantineFileMovesAFileIntoTheVaultOrReportsNothingDone()
         Dim Engine As New PrisaVex.PrisaVex
         Dim Sample As String = IO.Path.Combine(IO.Path.GetTempPath(), "q-" & Guid.NewGuid().ToString("N") & ".exe")
         IO.File.WriteAllText(Sample, "sample")
-        Assert.Equal(1, Engine.Q(Sample, 5))
+        Assert.Equal(1, Engine.QuarantineFile(Sample, 5))
         Assert.False(IO.File.Exists(Sample))
         Using Vault As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\IxlaLia\Vault")
             Dim Record As String = Vault.GetValueNames().Single(Function(N) PrisaVex.PrisaVex.Decrypt(Vault.GetValue(N)).StartsWith(Sample & "|"))
@@ -219,7 +219,7 @@ Public Class EngineQuarantineTests
             Vault.DeleteValue(Record)
             IO.File.Delete(IO.Path.Combine(PrisaVex.PrisaVex.GetAppDirectory(), "Vault", Record))
         End Using
-        Assert.Equal(3, Engine.Q(Sample, 5))
+        Assert.Equal(3, Engine.QuarantineFile(Sample, 5))
     End Sub
 
     <Fact>
