@@ -493,13 +493,13 @@ Ok:
         PictureBox4.Image = ImageList4.Images(0)
         ListBox1.Items.Clear()
         Try
-            Dim PtHs As String = Settings.ExclusionPaths
+            Dim Saved As String = Settings.ExclusionPaths
             ' Settings hold ";"-separated entries and blank pieces are skipped, so "C:\A;D:\B;"
             ' gives two entries.
-            Dim FVs As New List(Of String)(PtHs.Split(";"))
-            If FVs.Count > 0 Then
-                For x As Integer = 0 To FVs.Count - 1
-                    If FVs.Item(x).Trim <> "" Then ListBox1.Items.Add(FVs.Item(x))
+            Dim Entries As New List(Of String)(Saved.Split(";"))
+            If Entries.Count > 0 Then
+                For x As Integer = 0 To Entries.Count - 1
+                    If Entries.Item(x).Trim <> "" Then ListBox1.Items.Add(Entries.Item(x))
                 Next
             End If
         Catch ex As Exception
@@ -508,7 +508,7 @@ Ok:
         ContextMenuStrip3.Items(0).Text = "Add new path"
         ContextMenuStrip3.Items(1).Text = "Remove path"
         ContextMenuStrip3.Items(2).Text = "Clear all"
-        lk = "Right click to add a path"
+        Placeholder = "Right click to add a path"
         ' Marking the application list closed makes the add, remove and save code treat the list
         ' as folders.
         PictureBox4.Tag = "0"
@@ -538,11 +538,11 @@ Ok:
         PictureBox4.Image = ImageList4.Images(1)
         ListBox1.Items.Clear()
         Try
-            Dim PtHs As String = Settings.ExclusionApps
-            Dim FVs As New List(Of String)(PtHs.Split(";"))
-            If FVs.Count > 0 Then
-                For x As Integer = 0 To FVs.Count - 1
-                    If FVs.Item(x).Trim <> "" Then ListBox1.Items.Add(FVs.Item(x))
+            Dim Saved As String = Settings.ExclusionApps
+            Dim Entries As New List(Of String)(Saved.Split(";"))
+            If Entries.Count > 0 Then
+                For x As Integer = 0 To Entries.Count - 1
+                    If Entries.Item(x).Trim <> "" Then ListBox1.Items.Add(Entries.Item(x))
                 Next
             End If
         Catch ex As Exception
@@ -551,7 +551,7 @@ Ok:
         ContextMenuStrip3.Items(0).Text = "Add new application"
         ContextMenuStrip3.Items(1).Text = "Remove application"
         ContextMenuStrip3.Items(2).Text = "Clear all"
-        lk = "Right click to add an application"
+        Placeholder = "Right click to add an application"
         PictureBox78.Tag = "0"
         If PictureBox4.Tag = "0" Then
             PictureBox4.Tag = "1"
@@ -567,20 +567,20 @@ Ok:
     End Sub
 
     ''' <summary>
-    ''' The list holds either only the placeholder lk (greyed, unselectable, Remove disabled) or
+    ''' The list holds either only the Placeholder (greyed, unselectable, Remove disabled) or
     ''' only real entries, never a mix. The placeholder is added when the list empties and dropped
     ''' once a real entry joins it.
     ''' </summary>
     Public Sub BList()
         If ListBox1.Items.Count = 0 Then
-            ListBox1.Items.Add(lk)
+            ListBox1.Items.Add(Placeholder)
             ListBox1.ForeColor = Color.FromKnownColor(KnownColor.Control)
             RemoveFolderToolStripMenuItem.Enabled = False
             ListBox1.SelectionMode = SelectionMode.None
             Return
         End If
         If ListBox1.Items.Count = 1 Then
-            If ListBox1.Items(0) = lk Then
+            If ListBox1.Items(0) = Placeholder Then
                 ListBox1.ForeColor = Color.FromKnownColor(KnownColor.Control)
                 RemoveFolderToolStripMenuItem.Enabled = False
                 ListBox1.SelectionMode = SelectionMode.None
@@ -592,7 +592,7 @@ Ok:
         Else
             ' Walk backwards so RemoveAt does not shift the indices still to be visited.
             For x As Integer = ListBox1.Items.Count - 1 To 0 Step -1
-                If ListBox1.Items(x) = lk Then
+                If ListBox1.Items(x) = Placeholder Then
                     ListBox1.Items.RemoveAt(x)
                 End If
             Next
@@ -610,7 +610,7 @@ Ok:
         Try
             Dim AllSite As String = ""
             For Each s As String In ListBox1.Items
-                If s <> lk Then
+                If s <> Placeholder Then
                     AllSite = AllSite & s & ";"
                 End If
             Next

@@ -13,9 +13,7 @@ Partial Public Class Form1
     Private WithEvents Timer1 As Timer
 
     Private Sub PictureBox3_MouseLeave(sender As Object, e As EventArgs) Handles PictureBox3.MouseLeave
-        Dim myBoldTimesRomanFont As Font
-        myBoldTimesRomanFont = New Font(Label5.Font.Name, Label5.Font.Size, FontStyle.Regular)
-        Label5.Font = myBoldTimesRomanFont
+        Label5.Font = New Font(Label5.Font.Name, Label5.Font.Size, FontStyle.Regular)
     End Sub
     ''' <summary>
     ''' When called from a worker thread, the assignment is marshalled to the UI thread with Invoke.
@@ -51,12 +49,13 @@ Partial Public Class Form1
         End Try
     End Sub
     ''' <summary>
-    ''' Runs on its own thread, started by StatusCheck. It does nothing while ENG2 is True. If the
-    ''' launch throws, for example because the executable is not found, ENG is set to False.
+    ''' Runs on its own thread, started by StatusCheck. It does nothing while StoppedByUser is True.
+    ''' If the launch throws, for example because the executable is not found, EngineBusy is set to
+    ''' False.
     ''' </summary>
     Public Sub TrystartS()
         Try
-            If ENG2 Then Exit Sub
+            If StoppedByUser Then Exit Sub
             Dim systemproc As New Process
             systemproc.StartInfo = New ProcessStartInfo With {
                 .FileName = "prisavex.exe",
@@ -72,7 +71,7 @@ Partial Public Class Form1
             systemproc.WaitForExit(5000)
             systemproc.Dispose()
         Catch ex As Exception
-            ENG = False
+            EngineBusy = False
         End Try
     End Sub
 #Region "Check status and change icons"
@@ -81,9 +80,9 @@ Partial Public Class Form1
     Sub StatusCheck()
         Timer1.Enabled = False
 
-        ' While ENG is True the whole check is skipped, but the timer is still re-enabled at the
-        ' end, so checking goes on every tick.
-        If Not ENG Then
+        ' While EngineBusy is True the whole check is skipped, but the timer is still re-enabled at
+        ' the end, so checking goes on every tick.
+        If Not EngineBusy Then
             Try
                 Try
                     Using sc As New ServiceProcess.ServiceController("PrisaVex")
@@ -95,7 +94,7 @@ Partial Public Class Form1
                         ' tray icon: 0 running, 1 stopped, 2 anything else such as pending or paused.
                         Select Case sc.Status
                             Case ServiceProcess.ServiceControllerStatus.Running
-                                ENG2 = False
+                                StoppedByUser = False
                                 Label55.Text = "You are protected"
                                 PictureBox66.Tag = "Stop"
                                 PictureBox54.Image = ImageList2.Images(0)
@@ -110,7 +109,7 @@ Partial Public Class Form1
                                 TSV = New System.Threading.Thread(AddressOf TrystartS)
                                 TSV.Start()
                             Case Else
-                                ENG2 = False
+                                StoppedByUser = False
                                 Label56.Tag = "Working"
                                 PictureBox66.Tag = "Working"
                                 Label55.Text = "You are at risk"
@@ -213,7 +212,7 @@ Partial Public Class Form1
             Catch ex As Exception
             End Try
         End If
-11:     Timer1.Enabled = True
+        Timer1.Enabled = True
     End Sub
 #End Region
 
@@ -275,10 +274,10 @@ Partial Public Class Form1
 #Region "NotifyIcon"
     ''' <summary>
     ''' Skips work when the index has not changed, so the icon is not rebuilt every second.
-    ''' LastIdonID starts at 0, so a first call with 0 leaves the tray icon as it was.
+    ''' LastIconID starts at 0, so a first call with 0 leaves the tray icon as it was.
     ''' </summary>
-    Public Sub ChangeIcon(X)
-        If X = LastIdonID Then Exit Sub
+    Public Sub ChangeIcon(IconIndex)
+        If IconIndex = LastIconID Then Exit Sub
 
         Try
             Using sc As New ServiceProcess.ServiceController("PrisaVex")
@@ -294,13 +293,13 @@ Partial Public Class Form1
         Try
             ' The index is recorded before the icon is built. A failing index therefore falls back
             ' to the form icon once and is not retried on later calls.
-            LastIdonID = X
-            NotifyIcon1.Icon = Icon.FromHandle(ImageList3.Images.Item(X).GetHicon())
+            LastIconID = IconIndex
+            NotifyIcon1.Icon = Icon.FromHandle(ImageList3.Images.Item(IconIndex).GetHicon())
         Catch
             NotifyIcon1.Icon = Me.Icon
 
         End Try
-        Select Case X
+        Select Case IconIndex
             Case 0 'ok
                 NotifyIcon1.Text = "IxlaLia v" & Me.ProductVersion.ToString() & vbCrLf & "Status: Protected"
             Case Else
@@ -365,27 +364,19 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Label50_MouseEnter(sender As Object, e As EventArgs) Handles Label50.MouseEnter
-        Dim myBoldTimesRomanFont2 As Font
-        myBoldTimesRomanFont2 = New Font(Label50.Font.Name, Label50.Font.Size, FontStyle.Underline)
-        Label50.Font = myBoldTimesRomanFont2
+        Label50.Font = New Font(Label50.Font.Name, Label50.Font.Size, FontStyle.Underline)
     End Sub
 
     Private Sub PictureBox77_MouseEnter(sender As Object, e As EventArgs) Handles PictureBox77.MouseEnter
-        Dim myBoldTimesRomanFont2 As Font
-        myBoldTimesRomanFont2 = New Font(Label50.Font.Name, Label50.Font.Size, FontStyle.Underline)
-        Label50.Font = myBoldTimesRomanFont2
+        Label50.Font = New Font(Label50.Font.Name, Label50.Font.Size, FontStyle.Underline)
     End Sub
 
     Private Sub Label50_MouseLeave(sender As Object, e As EventArgs) Handles Label50.MouseLeave
-        Dim myBoldTimesRomanFont As Font
-        myBoldTimesRomanFont = New Font(Label50.Font.Name, Label50.Font.Size, FontStyle.Regular)
-        Label50.Font = myBoldTimesRomanFont
+        Label50.Font = New Font(Label50.Font.Name, Label50.Font.Size, FontStyle.Regular)
     End Sub
 
     Private Sub PictureBox77_MouseLeave(sender As Object, e As EventArgs) Handles PictureBox77.MouseLeave
-        Dim myBoldTimesRomanFont As Font
-        myBoldTimesRomanFont = New Font(Label50.Font.Name, Label50.Font.Size, FontStyle.Regular)
-        Label50.Font = myBoldTimesRomanFont
+        Label50.Font = New Font(Label50.Font.Name, Label50.Font.Size, FontStyle.Regular)
     End Sub
     Public Sub MakeFilterList()
         Dim Llist As New List(Of String)

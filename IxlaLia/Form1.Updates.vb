@@ -39,16 +39,16 @@ Partial Public Class Form1
     End Sub
 
     Private Sub PictureBox66_Click(sender As Object, e As EventArgs) Handles PictureBox66.Click
-        If DoUpdate = True Or ENG = True Then Exit Sub
+        If DoUpdate Or EngineBusy Then Exit Sub
         If PictureBox66.Tag <> "Start" And PictureBox66.Tag <> "Stop" Then Exit Sub
         If Label56.Text = "Working" Then Exit Sub
         UpdateIMG(PictureBox66, ImageList1.Images(2))
         Label56.Text = "Working"
         Application.DoEvents()
-        ENG = True
+        EngineBusy = True
         Select Case PictureBox66.Tag
             Case "Stop"
-                ENG2 = True
+                StoppedByUser = True
                 Try
                     Dim sc As New ServiceProcess.ServiceController("PrisaVex")
                     sc.Stop()
@@ -123,7 +123,7 @@ Partial Public Class Form1
                 End Try
         End Select
 
-20:     ENG = False
+        EngineBusy = False
     End Sub
     Private Sub Panel27_MouseClick(sender As Object, e As MouseEventArgs) Handles Panel27.MouseClick
         Try
@@ -260,14 +260,14 @@ Partial Public Class Form1
 
     Public Sub ReadDatabase()
         Try
-            ReadedDatabase = ""
+            DownloadedDatabase = ""
             Dim links As String() = {My.Settings.UpdateServer & "Database.cp"}
 
             For Each U As String In links
                 Try
                     Using Client As New WebClient
-                        ReadedDatabase = Client.DownloadString(U)
-                        If Not String.IsNullOrEmpty(ReadedDatabase) Then
+                        DownloadedDatabase = Client.DownloadString(U)
+                        If Not String.IsNullOrEmpty(DownloadedDatabase) Then
                             Exit Sub
                         End If
                     End Using
@@ -275,9 +275,9 @@ Partial Public Class Form1
                 End Try
             Next
 
-            ReadedDatabase = "Error"
+            DownloadedDatabase = "Error"
         Catch
-            ReadedDatabase = "Error"
+            DownloadedDatabase = "Error"
         End Try
     End Sub
 
@@ -355,7 +355,7 @@ Partial Public Class Form1
                 End Try
 
                 Try
-                    ReadedDatabase = "Error"
+                    DownloadedDatabase = "Error"
                     Dim T As New Thread(AddressOf ReadDatabase)
                     T.Start()
                     While T.IsAlive
@@ -363,12 +363,12 @@ Partial Public Class Form1
                         Application.DoEvents()
                     End While
 
-                    If ReadedDatabase = "Error" Then
+                    If DownloadedDatabase = "Error" Then
                         MessageBox.Show(Me, "Can't check for updates!" + vbCrLf + "Please make sure you are connected to internet and try again.", "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Panel25.Enabled = True
                         Exit Sub
                     End If
-                    rDB = ReadedDatabase
+                    rDB = DownloadedDatabase
                 Catch
                     MessageBox.Show(Me, "Can't check for updates!" + vbCrLf + "Please make sure you are connected to internet and try again.", "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Panel25.Enabled = True

@@ -146,8 +146,8 @@ Partial Public Class Form1
             Try
                 Dim newstr As String = ""
                 For Each element As String In ListBox1.Items
-                    ' An entry equal to lk is never written back into the saved string.
-                    If element <> lk Then
+                    ' An entry equal to Placeholder is never written back into the saved string.
+                    If element <> Placeholder Then
                         newstr &= element & ";"
                     End If
                 Next
@@ -204,7 +204,7 @@ Partial Public Class Form1
                 Exit Sub
             End If
 
-10:         If choice.Length = 3 Then
+            If choice.Length = 3 Then
                 ' A length of 3 means a drive root such as "C:\". Whitelisting it needs an
                 ' explicit Yes.
                 If MessageBox.Show(Me, "Are you sure you want to white list the entire drive " & choice & "?", "IxlaLia", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResult.No Then
@@ -270,7 +270,7 @@ Partial Public Class Form1
             Try
                 Dim newstr As String = ""
                 For Each element As String In ListBox1.Items
-                    If element <> lk Then
+                    If element <> Placeholder Then
                         newstr &= element & ";"
                     End If
                 Next
@@ -324,7 +324,7 @@ Partial Public Class Form1
             End If
 
 
-11:         For i = 0 To ListBox1.Items.Count - 1
+            For i = 0 To ListBox1.Items.Count - 1
                 If choice.ToUpper.Trim = ListBox1.Items(i).ToString.ToUpper.Trim Then
                     ListBox1.Text = choice
                     MessageBox.Show(Me, choice & " is already excluded!", "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -337,7 +337,7 @@ Partial Public Class Form1
             Try
                 Dim newstr As String = ""
                 For Each element As String In ListBox1.Items
-                    If element <> lk Then
+                    If element <> Placeholder Then
                         newstr &= element & ";"
                     End If
                 Next
@@ -379,7 +379,7 @@ Partial Public Class Form1
             Try
                 Dim newstr As String = ""
                 For Each element As String In ListBox1.Items
-                    If element <> lk Then
+                    If element <> Placeholder Then
                         newstr &= element & ";"
                     End If
                 Next

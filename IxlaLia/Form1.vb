@@ -216,20 +216,20 @@ Partial Public Class Form1
     Public ServerVer As String
 
     Dim OneTime As Boolean
-    Dim ENG2 As Boolean
+    Dim StoppedByUser As Boolean
 
-    Dim LastIdonID As Integer
+    Dim LastIconID As Integer
 
 #End Region
 
 
 #Region "Training / Random"
 
-    Public ENG As Boolean
+    Public EngineBusy As Boolean
 
 
     Public DoUpdater As Boolean
-    Public ReadedDatabase As String
+    Public DownloadedDatabase As String
 
     Public DoUpdate As Boolean
 
@@ -239,7 +239,7 @@ Partial Public Class Form1
 
     Public LogRefs As Boolean
 
-    Dim lk As String = ""
+    Dim Placeholder As String = ""
 #End Region
 
     Dim HiLiteBrush As SolidBrush
