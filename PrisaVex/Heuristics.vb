@@ -1,7 +1,7 @@
 Namespace Global.Heuristics
     ''' <summary>
-    ''' Process facts that AsyncQ reads through Windows calls. Where a call is missing (Mono) it
-    ''' throws, and the caller's Catch takes its fallback.
+    ''' Process facts that AsyncQuarantine reads through Windows calls. Where a call is missing
+    ''' (Mono) it throws, and the caller's Catch takes its fallback.
     ''' </summary>
     Public Module ProcessHeuristics
         <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>

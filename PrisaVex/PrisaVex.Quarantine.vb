@@ -15,7 +15,7 @@ Imports Heuristics
 Partial Public Class PrisaVex
     Inherits System.ServiceProcess.ServiceBase
     Dim LastTextS As String
-    Public Sub AsyncQ(pid As Integer, FileName As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
+    Public Sub AsyncQuarantine(pid As Integer, FileName As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
         Try
             ' Without a process id and image path there is nothing to kill or quarantine, so
             ' nothing is reported.
@@ -316,11 +316,11 @@ Partial Public Class PrisaVex
     End Sub
     Public Sub Quarantine(pid As Integer, FileName As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
         Try
-            ' The outer thread lets the caller return at once, while it watches the worker. AsyncQ
-            ' is aborted if it is still running after 300 seconds.
+            ' The outer thread lets the caller return at once, while it watches the worker.
+            ' AsyncQuarantine is aborted if it is still running after 300 seconds.
             Dim T As New Thread(Sub()
                                     Dim t2 As New Thread(Sub()
-                                                             AsyncQ(pid, FileName, Proc, Tip, AText, log)
+                                                             AsyncQuarantine(pid, FileName, Proc, Tip, AText, log)
                                                          End Sub)
                                     t2.Start()
                                     Dim now2 As Date = Now
@@ -344,9 +344,9 @@ Partial Public Class PrisaVex
     ''' Unlike Quarantine, this waits on the calling thread, so the call can block for up to 300
     ''' seconds.
     ''' </summary>
-    Public Sub Qhelper(pid As Integer, FileName As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
+    Public Sub QuarantineAndWait(pid As Integer, FileName As String, Proc As String, Tip As Integer, Optional AText As String = "", Optional log As String = "")
         Dim t2 As New Thread(Sub()
-                                 AsyncQ(pid, FileName, Proc, Tip, AText, log)
+                                 AsyncQuarantine(pid, FileName, Proc, Tip, AText, log)
                              End Sub)
         t2.Start()
         Dim now2 As Date = Now

@@ -329,8 +329,7 @@ Partial Public Class PrisaVex
 
         End Try
         Try
-            Dim mSettings = Settings.DisabledFilters
-            Dim Exceptions As New List(Of String)(mSettings.Split(";"c))
+            Dim Exceptions As New List(Of String)(Settings.DisabledFilters.Split(";"c))
             For Each PathX In Exceptions
 Restart:
                 For i As Integer = 0 To LikePaths.Count - 1
@@ -356,8 +355,7 @@ Restart:
 
         End Try
         Try
-            Dim mSettings = Settings.DisabledFilters
-            Dim Exceptions As New List(Of String)(mSettings.Split(";"c))
+            Dim Exceptions As New List(Of String)(Settings.DisabledFilters.Split(";"c))
             For Each PathX In Exceptions
 Restart:
                 For i As Integer = 0 To StandardPaths.Count - 1

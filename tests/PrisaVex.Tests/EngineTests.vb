@@ -223,18 +223,18 @@ Public Class EngineQuarantineTests
     End Sub
 
     <Fact>
-    Public Sub AsyncQReportsBlockedAttemptsAndDeletedNotes()
+    Public Sub AsyncQuarantineReportsBlockedAttemptsAndDeletedNotes()
         Dim Engine As New PrisaVex.PrisaVex
         Engine.LoadSettings()
         Engine.LoadExceptions()
         Dim Missing As String = "/nowhere/" & Guid.NewGuid().ToString("N") & ".exe"
-        Engine.AsyncQ(GonePid(), "c:\d\a.wncry", Missing, 5)
+        Engine.AsyncQuarantine(GonePid(), "c:\d\a.wncry", Missing, 5)
         Assert.Equal("1Scanning engine detected suspicious file creation ""c:\d\a.wncry"" attempted by process """ & Missing & """." & vbCrLf & "IxlaLia blocked this attempt" & vbCrLf, Message())
-        Engine.AsyncQ(GonePid(), "c:\d\b.locky", Missing, 4, " from ""c:\d\b"" to ""c:\d\b.locky""")
+        Engine.AsyncQuarantine(GonePid(), "c:\d\b.locky", Missing, 4, " from ""c:\d\b"" to ""c:\d\b.locky""")
         Assert.StartsWith("1Scanning engine detected suspicious file rename attempted by process """ & Missing & """ from ""c:\d\b"" to ""c:\d\b.locky"".", Message())
         Dim Note As String = IO.Path.Combine(IO.Path.GetTempPath(), "note-" & Guid.NewGuid().ToString("N") & ".txt")
         IO.File.WriteAllText(Note, "send bitcoin")
-        Engine.AsyncQ(GonePid(), Note, Missing, 0)
+        Engine.AsyncQuarantine(GonePid(), Note, Missing, 0)
         Assert.False(IO.File.Exists(Note))
         Assert.Contains("Actions taken: " & vbCrLf & vbTab & "- file """ & Note & """ was deleted.", Message())
     End Sub
