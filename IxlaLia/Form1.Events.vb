@@ -94,13 +94,13 @@ Partial Public Class Form1
     Private Sub Panel8_Click(sender As Object, e As EventArgs) Handles Panel8.Click
         SwitchPanels(AdvancedPanelMain)
         Panel23.Visible = False
-        ExApps()
+        ShowWhiteApps()
     End Sub
 
     Private Sub Panel6_Click(sender As Object, e As EventArgs) Handles Panel6.Click
         SwitchPanels(AdvancedPanelMain)
         Panel23.Visible = False
-        ExPaths()
+        ShowWhitePaths()
     End Sub
 
     Private Sub Panel13_Click(sender As Object, e As EventArgs) Handles Panel13.Click
@@ -125,8 +125,8 @@ Partial Public Class Form1
 
         ' This is reached only after Yes. The log entry is written before the list is emptied.
         ListBox1.Items.Clear()
-        BList()
-        SaveExs()
+        UpdatePlaceholder()
+        SaveExceptions()
     End Sub
 
     Private Sub WipeAllFilesToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles WipeAllFilesToolStripMenuItem.Click

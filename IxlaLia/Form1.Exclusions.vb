@@ -10,7 +10,7 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Private Sub ToolStripMenuItem1_Click(sender As System.Object, e As System.EventArgs) Handles ToolStripMenuItem1.Click
-        ' A tag of "1" means the application list is open, set by ExApps; otherwise the folder
+        ' A tag of "1" means the application list is open, set by ShowWhiteApps; otherwise the folder
         ' list is open.
         If PictureBox4.Tag = "1" Then
             Dim Ofd As New OpenFileDialog
@@ -60,8 +60,8 @@ Partial Public Class Form1
                     Next
                     ListBox1.Items.Add(pt)
                     ListBox1.Text = pt
-                    BList()
-                    SaveExs()
+                    UpdatePlaceholder()
+                    SaveExceptions()
                     CreateLog("App added to white list", "Application " & pt & " has been added to white list", EventLogEntryType.Warning, True, 1)
                 Catch ex As Exception
                     MessageBox.Show(Me, "Error adding application: " & vbCrLf & vbCrLf & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -154,8 +154,8 @@ Partial Public Class Form1
                     End If
                     ListBox1.Items.Add(pth)
                     ListBox1.Text = pth
-                    BList()
-                    SaveExs()
+                    UpdatePlaceholder()
+                    SaveExceptions()
                     CreateLog("Path added to white list", "Folder " & pth & " has been added to white list", EventLogEntryType.Warning, True, 1)
                 Catch ex As Exception
                     MessageBox.Show(Me, "Error adding folder: " & vbCrLf & vbCrLf & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -174,13 +174,13 @@ Partial Public Class Form1
             CreateLog("Path deleted from white list", "Folder " & ListBox1.Text & " has been removed from white list", EventLogEntryType.Warning, True, 1)
         End If
         ListBox1.Items.RemoveAt(ListBox1.SelectedIndex)
-        BList()
-        SaveExs()
+        UpdatePlaceholder()
+        SaveExceptions()
     End Sub
 
     Private Sub ContextMenuStrip3_Opening(sender As System.Object, e As System.ComponentModel.CancelEventArgs) Handles ContextMenuStrip3.Opening
         If ListBox1.SelectedItems.Count > 0 Then
-            ' Which list is open is read from the menu text set by ExPaths or ExApps.
+            ' Which list is open is read from the menu text set by ShowWhitePaths or ShowWhiteApps.
             If ContextMenuStrip3.Items(0).Text = "Add new application" Then
                 'App
                 ContextMenuStrip3.Items(1).Text = "Remove " & ListBox1.Text.Substring(ListBox1.Text.LastIndexOf("\") + 1) & " from white list"
@@ -217,8 +217,8 @@ Partial Public Class Form1
             If ListBox1.SelectedItems.Count < 1 Then Exit Sub
             If MessageBox.Show(Me, "Do you want to remove " & ListBox1.Text & "?", "IxlaLia", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.No Then Exit Sub
             ListBox1.Items.RemoveAt(ListBox1.SelectedIndex)
-            BList()
-            SaveExs()
+            UpdatePlaceholder()
+            SaveExceptions()
         End If
     End Sub
 
@@ -450,20 +450,20 @@ Ok:
     Private Sub Label7_Click(sender As System.Object, e As System.EventArgs) Handles Label7.Click
         SwitchPanels(AdvancedPanelMain)
         ' Hiding Panel23 first fires Panel23_VisibleChanged, which resets both tags to "0".
-        ' ExPaths then always opens the folder list instead of toggling it shut.
+        ' ShowWhitePaths then always opens the folder list instead of toggling it shut.
         Panel23.Visible = False
-        ExPaths()
+        ShowWhitePaths()
     End Sub
 
     Private Sub Label26_Click(sender As System.Object, e As System.EventArgs) Handles Label26.Click
         SwitchPanels(AdvancedPanelMain)
         Panel23.Visible = False
-        ExPaths()
+        ShowWhitePaths()
     End Sub
 
     ''' <summary>
-    ''' Both tags at "0" mean neither list is open, so the next ExPaths or ExApps call opens its
-    ''' list.
+    ''' Both tags at "0" mean neither list is open, so the next ShowWhitePaths or ShowWhiteApps call
+    ''' opens its list.
     ''' </summary>
     Private Sub Panel23_VisibleChanged(sender As Object, e As System.EventArgs) Handles Panel23.VisibleChanged
         If Not Panel23.Visible Then
@@ -477,18 +477,18 @@ Ok:
     End Sub
 
     Private Sub Label43_Click(sender As System.Object, e As System.EventArgs) Handles Label43.Click
-        ExPaths()
+        ShowWhitePaths()
     End Sub
 
     Private Sub PictureBox78_Click(sender As System.Object, e As System.EventArgs) Handles PictureBox78.Click
-        ExPaths()
+        ShowWhitePaths()
     End Sub
 
     ''' <summary>
     ''' The first call opens the folder list; a second call while it is open closes it. The list is
     ''' reloaded from settings either way.
     ''' </summary>
-    Public Sub ExPaths()
+    Public Sub ShowWhitePaths()
         PictureBox78.Image = ImageList4.Images(1)
         PictureBox4.Image = ImageList4.Images(0)
         ListBox1.Items.Clear()
@@ -519,21 +519,21 @@ Ok:
             Panel23.Top = Panel35.Top + Panel35.Height
             ' Panel23 sits under Panel35, and Panel4 moves below it with a 7-pixel gap.
             Panel4.Top = Panel23.Top + Panel23.Height + 7
-            BList()
+            UpdatePlaceholder()
         Else
             Panel23.Visible = False
         End If
     End Sub
 
     Private Sub PictureBox4_Click(sender As System.Object, e As System.EventArgs) Handles PictureBox4.Click
-        ExApps()
+        ShowWhiteApps()
     End Sub
 
     Private Sub Label3_Click_1(sender As System.Object, e As System.EventArgs) Handles Label3.Click
-        ExApps()
+        ShowWhiteApps()
     End Sub
 
-    Public Sub ExApps()
+    Public Sub ShowWhiteApps()
         PictureBox78.Image = ImageList4.Images(0)
         PictureBox4.Image = ImageList4.Images(1)
         ListBox1.Items.Clear()
@@ -560,7 +560,7 @@ Ok:
             Panel23.Visible = True
             ' For applications, Panel23 is placed under Panel4 instead.
             Panel23.Top = Panel4.Top + Panel4.Height
-            BList()
+            UpdatePlaceholder()
         Else
             Panel23.Visible = False
         End If
@@ -571,7 +571,7 @@ Ok:
     ''' only real entries, never a mix. The placeholder is added when the list empties and dropped
     ''' once a real entry joins it.
     ''' </summary>
-    Public Sub BList()
+    Public Sub UpdatePlaceholder()
         If ListBox1.Items.Count = 0 Then
             ListBox1.Items.Add(Placeholder)
             ListBox1.ForeColor = Color.FromKnownColor(KnownColor.Control)
@@ -606,7 +606,7 @@ Ok:
     ''' This writes the shown list back as one string with a trailing ";", for example "C:\A;D:\B;".
     ''' An empty list gives "". The placeholder is never saved.
     ''' </summary>
-    Private Sub SaveExs()
+    Private Sub SaveExceptions()
         Try
             Dim AllSite As String = ""
             For Each s As String In ListBox1.Items
@@ -626,7 +626,7 @@ Ok:
             Exit Sub
         End Try
         ' Reached only if saving succeeded; after an error the method returns before these calls.
-        CountExepts()
+        CountExceptions()
         CallService()
     End Sub
 

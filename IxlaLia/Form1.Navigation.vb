@@ -147,7 +147,7 @@ Partial Public Class Form1
         ShowSlider(PictureBox27, Settings.UseProactive)
         databaseVersion()
         RefreshQuarantine()
-        CountExepts()
+        CountExceptions()
         SwitchPanels(StatusPanelMain)
         Timer1.Start()
         Timer2.Start()

@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    Public Sub CountExepts()
+    Public Sub CountExceptions()
         Dim apps As New List(Of String)
         Dim paths As New List(Of String)
         Try

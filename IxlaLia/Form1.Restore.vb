@@ -133,7 +133,7 @@ Partial Public Class Form1
         End If
         Settings.ExclusionApps = Opt
         CallService()
-        CountExepts()
+        CountExceptions()
     End Sub
 
     Private Sub ToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles ToolStripMenuItem2.Click

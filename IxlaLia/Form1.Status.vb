@@ -19,12 +19,12 @@ Partial Public Class Form1
     ''' When called from a worker thread, the assignment is marshalled to the UI thread with Invoke.
     ''' Exceptions, such as on a disposed control, are ignored.
     ''' </summary>
-    Public Sub UpdateIMG(txtBox As PictureBox, ByVal value As Image)
+    Public Sub UpdateIMG(Box As PictureBox, ByVal value As Image)
         Try
-            If txtBox.InvokeRequired Then
-                txtBox.Invoke(New VarOnWinTHREAD(Sub() txtBox.Image = value))
+            If Box.InvokeRequired Then
+                Box.Invoke(New VarOnWinTHREAD(Sub() Box.Image = value))
             Else
-                txtBox.Image = value
+                Box.Image = value
             End If
         Catch ex As Exception
         End Try
@@ -53,7 +53,7 @@ Partial Public Class Form1
     ''' If the launch throws, for example because the executable is not found, EngineBusy is set to
     ''' False.
     ''' </summary>
-    Public Sub TrystartS()
+    Public Sub TryStartService()
         Try
             If StoppedByUser Then Exit Sub
             Dim systemproc As New Process
@@ -106,7 +106,7 @@ Partial Public Class Form1
                                 ChangeIcon(1)
                                 ' A new restart thread is started on every check that finds the
                                 ' service stopped, which is once a second while it stays stopped.
-                                TSV = New System.Threading.Thread(AddressOf TrystartS)
+                                TSV = New System.Threading.Thread(AddressOf TryStartService)
                                 TSV.Start()
                             Case Else
                                 StoppedByUser = False
@@ -122,7 +122,7 @@ Partial Public Class Form1
                     Label55.Text = "You are at risk"
 
                     Dim TSV As System.Threading.Thread
-                    TSV = New System.Threading.Thread(AddressOf TrystartS)
+                    TSV = New System.Threading.Thread(AddressOf TryStartService)
 
                     TSV.Start()
 

@@ -17,7 +17,7 @@ Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
     Public Sub CreateLog(Titlu As String, Mesaj As String, tip As System.Diagnostics.EventLogEntryType, Repair As Boolean, ID As Integer)
-        If Repair = True Then
+        If Repair Then
             Try
                 Dim slo As New ServiceProcess.ServiceController("EventLog")
                 If slo.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
@@ -127,7 +127,7 @@ Partial Public Class Form1
     End Sub
     Private Sub Panel27_MouseClick(sender As Object, e As MouseEventArgs) Handles Panel27.MouseClick
         Try
-            If OpenEmail("feedback@synotor.ro", "IxlaLia support request", "") = True Then Exit Sub
+            If OpenEmail("feedback@synotor.ro", "IxlaLia support request", "") Then Exit Sub
         Catch ex As Exception
         End Try
         Try
@@ -154,7 +154,7 @@ Partial Public Class Form1
 
     Private Sub PictureBox64_Click(sender As Object, e As EventArgs) Handles PictureBox64.Click
         Try
-            If OpenEmail("feedback@synotor.ro", "IxlaLia support request", "") = True Then Exit Sub
+            If OpenEmail("feedback@synotor.ro", "IxlaLia support request", "") Then Exit Sub
         Catch ex As Exception
         End Try
         Try
@@ -170,7 +170,7 @@ Partial Public Class Form1
 
     Private Sub Label52_Click(sender As Object, e As EventArgs) Handles Label52.Click
         Try
-            If OpenEmail("feedback@synotor.ro", "IxlaLia support request", "") = True Then Exit Sub
+            If OpenEmail("feedback@synotor.ro", "IxlaLia support request", "") Then Exit Sub
         Catch ex As Exception
         End Try
         Try
@@ -281,21 +281,21 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Public Sub UpdateE(txtBox As Control, value As Boolean)
+    Public Sub UpdateEnabled(Target As Control, value As Boolean)
         Try
-            If txtBox.InvokeRequired Then
-                txtBox.Invoke(Sub()
-                                  txtBox.Enabled = value
-                              End Sub)
+            If Target.InvokeRequired Then
+                Target.Invoke(Sub()
+                                 Target.Enabled = value
+                             End Sub)
             Else
-                txtBox.Enabled = value
+                Target.Enabled = value
             End If
         Catch ex As Exception
         End Try
     End Sub
     Public Sub StartUpdate()
         doUpdate = True
-        UpdateE(Panel25, False)
+        UpdateEnabled(Panel25, False)
         Try
             Try
                 File.Delete(Application.StartupPath + "\Setup.exe")
@@ -324,7 +324,7 @@ Partial Public Class Form1
                           MessageBox.Show(Me, "Unable to update. Please check your internet connection", "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                       End Sub)
         End Try
-        UpdateE(Panel25, True)
+        UpdateEnabled(Panel25, True)
         doUpdate = False
     End Sub
     Public Sub UpdaterClick()

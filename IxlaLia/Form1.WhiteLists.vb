@@ -9,7 +9,7 @@ Partial Public Class Form1
         ' Branches are chosen by the menu item's text, so the strings here must match the captions
         ' exactly. Each prefix test runs before the more general ones below it.
         If str.StartsWith("Add to white list application ") Then
-            Addw(sender.tag)
+            AddWhiteApp(sender.tag)
 
         ElseIf str = "Reboot computer" Then
             ' -f forces running programs closed and -t 0 restarts with no delay. Nothing runs
@@ -40,13 +40,13 @@ Partial Public Class Form1
         ElseIf str = "Go to white listed applications" Then
             SwitchPanels(AdvancedPanelMain)
             Panel23.Visible = False
-            ExApps()
+            ShowWhiteApps()
             Exit Sub
 
         ElseIf str = "Go to white listed paths" Then
             SwitchPanels(AdvancedPanelMain)
             Panel23.Visible = False
-            ExPaths()
+            ShowWhitePaths()
             Exit Sub
 
         ElseIf str = "Go to settings" Then
@@ -54,13 +54,13 @@ Partial Public Class Form1
             Exit Sub
 
         ElseIf str.StartsWith("Add to white list path ") Then
-            Addp(str.Replace("Add to white list path ", "").Trim)
+            AddWhitePath(str.Replace("Add to white list path ", "").Trim)
 
         ElseIf str.StartsWith("Remove application ") AndAlso str.EndsWith(" from white list") Then
-            DELwA(sender.tag)
+            RemoveWhiteApp(sender.tag)
 
         ElseIf str.StartsWith("Remove path ") AndAlso str.EndsWith(" from white list") Then
-            DELwP(str.Replace("Remove path ", "").Replace(" from white list", "").Trim)
+            RemoveWhitePath(str.Replace("Remove path ", "").Replace(" from white list", "").Trim)
 
         ElseIf str.StartsWith("Wipe ") Then
             str = CStr(sender.tag)
@@ -112,7 +112,7 @@ Partial Public Class Form1
         RebuildEventsLog("")
     End Sub
 
-    Sub DELwP(path As String)
+    Sub RemoveWhitePath(path As String)
         ' ListBox1 is rebuilt from the saved string on every call and used as a working buffer. A
         ' trailing ";" makes the last split element empty. For example "C:\A;D:\B;" gives "C:\A",
         ' "D:\B", "". The Trim check skips that empty element.
@@ -142,7 +142,7 @@ Partial Public Class Form1
             ' Catch reports it.
             ListBox1.Text = choice
             ListBox1.Items.RemoveAt(ListBox1.SelectedIndex)
-            BList()
+            UpdatePlaceholder()
             Try
                 Dim newstr As String = ""
                 For Each element As String In ListBox1.Items
@@ -159,7 +159,7 @@ Partial Public Class Form1
             End Try
             ' These run only after the list was saved. A save error exits before the service is
             ' called.
-            CountExepts()
+            CountExceptions()
             CallService()
         Catch ex As Exception
             MessageBox.Show(Me, "Error deleting folder: " & vbNewLine & vbNewLine & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -167,7 +167,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Public Sub Addp(path As String)
+    Public Sub AddWhitePath(path As String)
         ListBox1.Items.Clear()
         Try
             Dim arr = Settings.ExclusionPaths
@@ -245,7 +245,7 @@ Partial Public Class Form1
                         Exit Sub
                     End If
                 Else
-                    If MessageBox.Show(Me, CStr(matchchild) & " subfolders of " & choice & " needs to be removed from the list first!" & vbNewLine & "Do you want to remove the following entrys?" & vbNewLine & matchchildstring, "IxlaLia", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResult.No Then
+                    If MessageBox.Show(Me, matchchild & " subfolders of " & choice & " needs to be removed from the list first!" & vbNewLine & "Do you want to remove the following entrys?" & vbNewLine & matchchildstring, "IxlaLia", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = Windows.Forms.DialogResult.No Then
                         Exit Sub
                     End If
                 End If
@@ -264,7 +264,7 @@ Partial Public Class Form1
             ' The list holds no duplicate and no parent or child of choice at this point.
             ListBox1.Items.Add(choice)
             ListBox1.Text = choice
-            BList()
+            UpdatePlaceholder()
 
 
             Try
@@ -280,7 +280,7 @@ Partial Public Class Form1
                 MessageBox.Show(Me, "Error saving list: " & vbNewLine & vbNewLine & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End Try
-            CountExepts()
+            CountExceptions()
             CallService()
 
         Catch ex As Exception
@@ -290,7 +290,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Public Sub Addw(app As String)
+    Public Sub AddWhiteApp(app As String)
         ListBox1.Items.Clear()
         Try
             Dim arr = Settings.ExclusionApps
@@ -333,7 +333,7 @@ Partial Public Class Form1
             Next
             ListBox1.Items.Add(choice)
             ListBox1.Text = choice
-            BList()
+            UpdatePlaceholder()
             Try
                 Dim newstr As String = ""
                 For Each element As String In ListBox1.Items
@@ -347,7 +347,7 @@ Partial Public Class Form1
                 MessageBox.Show(Me, "Error saving list: " & vbNewLine & vbNewLine & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End Try
-            CountExepts()
+            CountExceptions()
             CallService()
         Catch ex As Exception
             MessageBox.Show(Me, "Error adding application: " & vbNewLine & vbNewLine & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -355,7 +355,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Sub DELwA(app As String)
+    Sub RemoveWhiteApp(app As String)
         ListBox1.Items.Clear()
         Try
             Dim arr = Settings.ExclusionApps
@@ -371,11 +371,11 @@ Partial Public Class Form1
         End Try
         Try
             Dim choice As String = app
-            ' As in DELwP, an app that is not in the list leaves SelectedIndex at -1, and RemoveAt
+            ' As in RemoveWhitePath, an app that is not in the list leaves SelectedIndex at -1, and RemoveAt
             ' throws into the outer Catch.
             ListBox1.Text = choice
             ListBox1.Items.RemoveAt(ListBox1.SelectedIndex)
-            BList()
+            UpdatePlaceholder()
             Try
                 Dim newstr As String = ""
                 For Each element As String In ListBox1.Items
@@ -389,7 +389,7 @@ Partial Public Class Form1
                 MessageBox.Show(Me, "Error saving list: " & vbNewLine & vbNewLine & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Exit Sub
             End Try
-            CountExepts()
+            CountExceptions()
             CallService()
         Catch ex As Exception
             MessageBox.Show(Me, "Error deleting application: " & vbNewLine & vbNewLine & ex.Message, "IxlaLia", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -484,12 +484,12 @@ Partial Public Class Form1
     Private Sub Label23_Click(sender As Object, e As EventArgs) Handles Label23.Click 'white listed apps
         SwitchPanels(AdvancedPanelMain)
         Panel23.Visible = False
-        ExApps()
+        ShowWhiteApps()
     End Sub
     Private Sub Label9_Click(sender As Object, e As EventArgs) Handles Label9.Click
         SwitchPanels(AdvancedPanelMain)
         Panel23.Visible = False
-        ExApps()
+        ShowWhiteApps()
     End Sub
 
 End Class

@@ -197,12 +197,12 @@ Public Class WhiteListTests
                                 Window.Settings.ExclusionPaths = ""
                                 Window.Settings.ExclusionApps = ""
                                 Answering(Window, Sub()
-                                                      Window.Addw(Folder & "/tool")
-                                                      Window.Addw(Folder & "/tool")
-                                                      Window.Addp(Folder)
-                                                      Window.Addp(Folder & "/sub")
-                                                      Window.Addp(Folder.ToUpper())
-                                                      Window.Addp(Folder & "-b")
+                                                      Window.AddWhiteApp(Folder & "/tool")
+                                                      Window.AddWhiteApp(Folder & "/tool")
+                                                      Window.AddWhitePath(Folder)
+                                                      Window.AddWhitePath(Folder & "/sub")
+                                                      Window.AddWhitePath(Folder.ToUpper())
+                                                      Window.AddWhitePath(Folder & "-b")
                                                   End Sub)
                                 Assert.Equal(Folder & ";" & Folder & "-b;", Window.Settings.ExclusionPaths)
                                 ' With nothing selected the list's menu offers no Remove.
@@ -211,7 +211,7 @@ Public Class WhiteListTests
                                 Assert.False(Window.RemoveFolderToolStripMenuItem.Available)
                                 Assert.Equal(Folder & "/tool;", Window.Settings.ExclusionApps)
                                 Assert.Contains("""ExclusionApps"":""" & Folder & "/tool;""", SavedSettings())
-                                Window.DELwA(Folder & "/tool")
+                                Window.RemoveWhiteApp(Folder & "/tool")
                                 Assert.Equal("", Window.Settings.ExclusionApps)
                                 Assert.Equal(Folder & ";" & Folder & "-b;", Window.Settings.ExclusionPaths)
                             End Using
