@@ -113,7 +113,7 @@ Public Class EngineRuleTests
     End Sub
 
     <Fact>
-    Public Sub SuspiciousCreationsNeverFlagsLogTempBackupOrPlusNames()
+    Public Sub IsSuspiciousCreationNeverFlagsLogTempBackupOrPlusNames()
         Dim Engine As PrisaVex.PrisaVex = NewEngine()
         Assert.True(Engine.IsSuspiciousCreation("c:\docs\a.doc.wncry"))
         Assert.True(Engine.IsSuspiciousCreation("c:\docs\a.doc.locky"))
@@ -123,7 +123,7 @@ Public Class EngineRuleTests
     End Sub
 
     <Fact>
-    Public Sub SuspiciousRenamesFlagLikePatternsAndCountsRenamesInOneFolder()
+    Public Sub IsSuspiciousRenameFlagsLikePatternsAndCountsRenamesInOneFolder()
         Dim Engine As PrisaVex.PrisaVex = NewEngine()
         Assert.True(Engine.IsSuspiciousRename("c:\docs\a.doc.locky", "c:\docs\a.doc"))
         Assert.False(Engine.IsSuspiciousRename("c:\temp\x\a0.enc", "c:\temp\x\a0.doc"))
